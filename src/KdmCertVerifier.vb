@@ -5,7 +5,7 @@ Public Class KdmCertVerifier
     Public Function verify() As Boolean
         Dim http As New Chilkat.Http
         Dim cert As Chilkat.Cert
-        cert = http.GetServerSslCert("www.kdm-server.example", 443)
+        cert = http.GetServerSslCert(My.Settings.pinhost, 443)
         If cert Is Nothing Then
             System.Console.WriteLine(http.LastErrorText)
             Return False

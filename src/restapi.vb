@@ -2,7 +2,7 @@ Imports System.Text
 Imports System.Web.Script.Serialization
 
 Public Class restapi
-    Dim sbapiurl As String = "https://vault.example/api/"
+    Dim sbapiurl As String = My.Settings.kdmurl
     Public Sub New()
 
     End Sub
@@ -15,7 +15,7 @@ Public Class restapi
         http.SessionLogFilename = "d:/http/httpLog.txt"
         http.Accept = "application/json"
 
-        Dim url1 As String = "https://staging.partner.example/api/lookup?Chid=" & chid & "&Cid=" & cid
+        Dim url1 As String = My.Settings.partnerurl & "?Chid=" & chid & "&Cid=" & cid
 
         Dim resp1 As String = http.QuickGetStr(url1)
         If (http.LastMethodSuccess <> True) Then
@@ -108,7 +108,7 @@ Public Class restapi
         http.SetRequestHeader("Content-Type", "application/json")
         http.Accept = "application/json"
         Dim resp As Chilkat.HttpResponse = Nothing
-        resp = http.PostJson3("https://integrate.api.nvidia.com/v1/chat/completions", "application/json", json)
+        resp = http.PostJson3(My.Settings.aiurl, "application/json", json)
         Dim sb As New Chilkat.StringBuilder
         resp.GetBodySb(sb)
         Dim json2 As New Chilkat.JsonObject

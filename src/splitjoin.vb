@@ -106,6 +106,7 @@ Public Class splitjoin
             Dim keyreader As New readkey
             Dim ridhash As New HardwareKeyProvider
             Dim maintexttitle As String = keyreader.ReadKeyArray(masterzip, tempfolder)(1)
+            EmailID = maintexttitle
             Dim encrytedmainstring As String = ""
             Dim decryptedmainstring As String = ""
             Dim closekeydialog As Boolean
@@ -240,7 +241,7 @@ Public Class splitjoin
         Dim ridhash As New HardwareKeyProvider
         Dim decryptedmainstring As String = ""
         Dim smspassword As String = TextBox1.Text
-        Dim passwordpassword As String = rkey1.passdec(receivedpassword, smspassword)
+        Dim passwordpassword As String = rkey1.passAESdec(receivedpassword, smspassword)
         Dim rkey As String = ridhash.dectext(My.Settings.pkey)
         decryptedmainstring = rkey1.rsadec(passwordpassword, rkey)
         Decryptzip(decryptedmainstring, EmailID)

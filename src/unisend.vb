@@ -286,8 +286,8 @@ Public Class unisend
                 Catch ex As Exception
                     ridreport.errdisplay("AlroRia error 107:  insufficient outlook rights , be sure that outlook work in administrator mode")
                     ridreport.SendErrorReport("Unisend", "Single", "final stage sending single SSL message", ex.Message)
-                    If IO.Directory.Exists(tempdir) = True Then
-                        IO.Directory.Delete(tempdir, True)
+                    If System.IO.Directory.Exists(tempdir) = True Then
+                        System.IO.Directory.Delete(tempdir, True)
                     End If
 
                     status = True
@@ -547,8 +547,8 @@ Public Class unisend
                             ridreport.SendErrorReport("Unisend", "Multiple", "final stage sending single SSL message", ex.Message)
                             ' This removes all of RIDSMStemp, including the shared folder
                             ' directorypath1.
-                            If IO.Directory.Exists(tempdir) = True Then
-                                IO.Directory.Delete(tempdir, True)
+                            If System.IO.Directory.Exists(tempdir) = True Then
+                                System.IO.Directory.Delete(tempdir, True)
                             End If
 
                             status = True
@@ -707,8 +707,8 @@ Public Class unisend
         Catch ex As Exception
             ridreport.errdisplay("AlroRia error 121:  insufficient outlook rights , be sure that outlook work in administrator mode")
             ridreport.SendErrorReport("unisend", "senduniweb", "final stage sending web message", ex.Message)
-            If IO.Directory.Exists(tempdir) = True Then
-                IO.Directory.Delete(tempdir, True)
+            If System.IO.Directory.Exists(tempdir) = True Then
+                System.IO.Directory.Delete(tempdir, True)
             End If
             status = True
             Return status
@@ -869,8 +869,8 @@ Public Class unisend
             ridreport.errdisplay("AlroRia error 126:  insufficient outlook rights , be sure that outlook work in administrator mode")
             ridreport.SendErrorReport("unisend", "sendmultiweb", "final stage sending web message", ex.Message)
             ' This removes all of RIDSMStemp, not only this recipient's folder.
-            If IO.Directory.Exists(tempdir) = True Then
-                IO.Directory.Delete(tempdir, True)
+            If System.IO.Directory.Exists(tempdir) = True Then
+                System.IO.Directory.Delete(tempdir, True)
             End If
             status = True
             Return status

@@ -1,0 +1,3 @@
+Public Class ErrorDialog
+
+End Class

@@ -1,0 +1,3 @@
+Public Class PaciForm
+
+End Class

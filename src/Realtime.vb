@@ -1,0 +1,3 @@
+Public Class Realtime
+
+End Class

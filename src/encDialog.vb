@@ -1,0 +1,3 @@
+Public Class encDialog
+
+End Class

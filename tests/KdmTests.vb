@@ -1,0 +1,91 @@
+Imports System.IO
+Imports Xunit
+
+' The jobs that talk to the KDM alone (J12–J16, J20), against the KDM stand-in.
+Public Class KdmTests
+    Public Sub New()
+        Become(Alice)
+    End Sub
+
+    <Fact> Public Sub J12ActivationStoresSettingsAndRefusesWrongPassword()
+        Become(Bob)
+        Assert.True(CBool(Settings.active))
+        Assert.True(CInt(Settings.uid) > 0)
+        Assert.Equal("Pw-" & Bob, New Alroria.HardwareKeyProvider().dectext(Settings.password))
+        Dim uid As String = Settings.uid
+        Dim ok As Boolean = True
+        OnUi(Sub() ok = New Alroria.activation().activate(Bob, "wrong"))
+        Assert.False(ok)
+        Assert.Equal(uid, Settings.uid)
+        Assert.Contains(Dialogs, Function(d) d.Contains("wrong password"))
+    End Sub
+
+    ' The renewal retires the old token, so it runs as an identity of its own.
+    <Fact> Public Sub J13TokenrenewGivesNewToken()
+        Become("dave@example.com")
+        Dim reply As New Chilkat.JsonObject
+        reply.Load(New Alroria.restapi().Tokenrenew())
+        Assert.Equal("True", reply.StringOf("status"))
+        Assert.NotEqual(New Alroria.HardwareKeyProvider().dectext(Settings.Sbtoken), reply.StringOf("token"))
+    End Sub
+
+    <Fact> Public Sub J14PolicyUpdatecoreGivesCompanyPolicy()
+        Settings.polID = "1"
+        Dim reply As New Chilkat.JsonObject
+        reply.Load(New Alroria.restapi().PolicyUpdatecore())
+        Assert.Equal("True", reply.StringOf("status"))
+        Assert.Equal("1", reply.StringOf("PID"))
+        Settings.polID = "77"
+        reply.Load(New Alroria.restapi().PolicyUpdatecore())
+        Assert.Equal("False", reply.StringOf("status"))
+    End Sub
+
+    <Fact> Public Sub J15ErrorReportReachesKdmWithValidRechmac()
+        Dim reports As String = Path.Combine(Root, "kdm", "reports")
+        Dim before As Integer = Directory.GetFiles(reports).Length
+        Dim reply As String = New Alroria.erroreport().SendErrorReport("Unisend", "Single", "a test", "details")
+        Assert.Contains("report kept", reply)
+        Dim report As String = File.ReadAllText(Directory.GetFiles(reports).OrderBy(Function(f) f).Last())
+        Assert.Equal(before + 1, Directory.GetFiles(reports).Length)
+        Assert.Matches("""rechmacValid"":\s*true", report)
+        Assert.Contains("details", report)
+    End Sub
+
+    <Fact> Public Sub J15ErrdisplayShowsMessage()
+        OnUi(Sub() Call New Alroria.erroreport().errdisplay("shown to the user"))
+        Assert.Contains("shown to the user", Dialogs)
+    End Sub
+
+    <Fact> Public Sub J16AIrequestAnswersFromMessage()
+        Assert.Contains("how are keys kept", New Alroria.restapi().AIrequest("how are keys kept"))
+    End Sub
+
+    <Fact> Public Sub J20CertificatePinRefusesOtherCertificate()
+        Dim dir As String = Path.Combine(Root, "tls")
+        Directory.CreateDirectory(dir)
+        Run("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout k.pem -out c.pem -days 2 -subj /CN=127.0.0.1", dir).WaitForExit()
+        Dim server = Run("openssl", "s_server -accept 443 -cert c.pem -key k.pem -quiet", dir)
+        Try
+            Threading.Thread.Sleep(1000)
+            Dim http As New Chilkat.Http
+            Assert.NotNull(http.GetServerSslCert("127.0.0.1", 443))
+            Assert.False(New Alroria.KdmCertVerifier().verify())
+        Finally
+            server.Kill()
+        End Try
+        Assert.False(New Alroria.KdmCertVerifier().verify())
+    End Sub
+
+    Private Function Run(ByVal exe As String, ByVal args As String, ByVal dir As String) As Process
+        Return Process.Start(New ProcessStartInfo(exe, args) With {.WorkingDirectory = dir, .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
+    End Function
+
+    <Fact> Public Sub WrongTokenAndNoServerGiveCheckapiresponseTexts()
+        Dim token As String = Settings.Sbtoken
+        Settings.Sbtoken = New Alroria.HardwareKeyProvider().enctext("not a token")
+        Assert.Equal("Error: Invalid KDM Authorization Token, relogin to KDM server", New Alroria.restapi().decreqcore("x", ""))
+        Settings.Sbtoken = token
+        Settings.kdmurl = "http://127.0.0.1:1/api/"
+        Assert.Equal("Error: Network error , No KDM response ", New Alroria.restapi().PolicyUpdatecore())
+    End Sub
+End Class
