@@ -144,6 +144,23 @@ Friend Module World
         Return item
     End Function
 
+    ' The newest message in the current identity's Inbox whose subject starts with prefix.
+    Public Function Latest(ByVal prefix As String) As Outlook.MailItem
+        Return Inbox(New Outlook.Application).Cast(Of Outlook.MailItem).LastOrDefault(Function(m) m.Subject.StartsWith(prefix))
+    End Function
+
+    ' What the KDM stand-in keeps of message eid: field is sender, recipient, read, route or password.
+    Public Function KdmMessage(ByVal eid As String, ByVal field As String) As String
+        Dim all As New Chilkat.JsonObject
+        all.Load(File.ReadAllText(Path.Combine(Root, "kdm", "messages.json")))
+        Return all.StringOf(eid & "." & field)
+    End Function
+
+    ' The last secret that the KDM stand-in's outbox holds for email (kind sms or web).
+    Public Function OutboxSecret(ByVal kind As String, ByVal email As String) As String
+        Return Kdm.Outbox().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Split(vbTab(0))).Last(Function(p) p(0) = kind And p(1) = email)(3).Trim()
+    End Function
+
     ' Opens item in its window as a user does; the add-in docks its pane there, and this finds it.
     Public Function Open(Of T As Control)(ByVal item As Outlook.MailItem) As T
         item.Display()

@@ -18,10 +18,10 @@ Namespace My
             End Get
         End Property
 
-        'Mono saves a setting that was never read as empty, so every setting is read before saving.
+        'Mono saves a setting that still has its default value as empty, so each one is set before saving.
         Public Overrides Sub Save()
             For Each setting As Global.System.Configuration.SettingsProperty In Me.Properties
-                Dim value As Object = Me(setting.Name)
+                Me(setting.Name) = Me(setting.Name)
             Next
             MyBase.Save()
         End Sub
