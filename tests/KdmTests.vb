@@ -43,6 +43,7 @@ Public Class KdmTests
     <Fact> Public Sub J15ErrorReportReachesKdmWithValidRechmac()
         Dim reports As String = Path.Combine(Root, "kdm", "reports")
         Dim before As Integer = Directory.GetFiles(reports).Length
+        Host()
         Dim reply As String = New Alroria.erroreport().SendErrorReport("Unisend", "Single", "a test", "details")
         Assert.Contains("report kept", reply)
         Dim report As String = File.ReadAllText(Directory.GetFiles(reports).OrderBy(Function(f) f).Last())

@@ -28,6 +28,8 @@ Friend Module World
     Public Sub Start()
         If Kdm Is Nothing Then
             Environment.SetEnvironmentVariable("MAILBOX_ROOT", Path.Combine(Root, "mail"))
+            Dim channels As String = Path.Combine(Path.GetTempPath(), "ably-standin")
+            If Directory.Exists(channels) Then Directory.Delete(channels, True)
             Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
             probe.Start()
             Port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
@@ -145,8 +147,8 @@ Friend Module World
     End Function
 
     ' The newest message in the current identity's Inbox whose subject starts with prefix.
-    Public Function Latest(ByVal prefix As String) As Outlook.MailItem
-        Return Inbox(New Outlook.Application).Cast(Of Outlook.MailItem).LastOrDefault(Function(m) m.Subject.StartsWith(prefix))
+    Public Function Latest(ByVal prefix As String, Optional ByVal app As Outlook.Application = Nothing) As Outlook.MailItem
+        Return Inbox(If(app, New Outlook.Application)).Cast(Of Outlook.MailItem).LastOrDefault(Function(m) m.Subject.StartsWith(prefix))
     End Function
 
     ' What the KDM stand-in keeps of message eid: field is sender, recipient, read, route or password.
