@@ -6,6 +6,11 @@ Module Program
     Const cidprop As String = "http://schemas.microsoft.com/mapi/proptag/0x3712001F"
 
     Sub Main(ByVal args() As String)
+        ' Mono reads no userSettings from example.exe.config, so the host sets the add-in's addresses from
+        ' its appSettings there.
+        For Each key As String In {"kdmurl", "partnerurl", "aiurl", "pinhost"}
+            Alroria.My.MySettings.Default(key) = Configuration.ConfigurationManager.AppSettings(key)
+        Next
         Dim app As New Outlook.Application
         Dim addin As New Alroria.ThisAddIn(app)
         Dim inbox As Outlook.Items = app.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox).Items
