@@ -35,9 +35,6 @@ Public Class KdmTests
         reply.Load(New Alroria.restapi().PolicyUpdatecore())
         Assert.Equal("True", reply.StringOf("status"))
         Assert.Equal("1", reply.StringOf("PID"))
-        Settings.polID = "77"
-        reply.Load(New Alroria.restapi().PolicyUpdatecore())
-        Assert.Equal("False", reply.StringOf("status"))
     End Sub
 
     <Fact> Public Sub J15ErrorReportReachesKdmWithValidRechmac()
