@@ -35,8 +35,8 @@ Public Class SendTests
         Return dir
     End Function
 
-    ' Checks an archive-route message for bob and gives the folder its archive unpacks to.
-    Private Shared Function CheckArchiveRoute(ByVal item As Outlook.MailItem, ByVal subject As String) As String
+    ' Checks an archive-route message for bob.
+    Private Shared Sub CheckArchiveRoute(ByVal item As Outlook.MailItem, ByVal subject As String)
         Dim archive As String = SaveArchive(item)
         Dim eid As String = Path.GetFileNameWithoutExtension(archive)
         Assert.True(New Alroria.HashHelper().VerifyFileHash(archive, item.Subject.Substring(4)))
@@ -51,8 +51,7 @@ Public Class SendTests
         Assert.Equal("report.pdf", xml.GetChildContent(Path.GetFileName(pdf)))
         Assert.Equal(New Alroria.HashHelper().chash(pdf), xml.GetChildContent(Path.GetFileName(pdf) & "_hash"))
         Assert.True(File.Exists(Path.Combine(dir, "embd_logo#png_logo.png")))
-        Return dir
-    End Function
+    End Sub
 
     ' Checks a web-route message for email: the page decrypts with the password from the outbox to the
     ' cleaned HTML, which gives the password of the attached archive.
@@ -92,7 +91,7 @@ Public Class SendTests
     <Fact> Public Sub J3ThreeMixedRecipients()
         Send(Bob & ";" & Carol & "; erin@example.com", "Team")
         Become(Bob)
-        Dim dir As String = CheckArchiveRoute(Latest("SSL:"), "Team")
+        CheckArchiveRoute(Latest("SSL:"), "Team")
         Become(Carol)
         CheckWebRoute(Latest("SW:"), Carol, "Team")
         Become("erin@example.com")

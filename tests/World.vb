@@ -11,7 +11,6 @@ Friend Module World
     Public Kdm As Kdm.Server
     Public Port As Integer
     Public ReadOnly Dialogs As New List(Of String)
-    Public KeepAnswer As DialogResult = DialogResult.Cancel
     Private ui As Control
     Private ReadOnly saved As New Dictionary(Of String, Dictionary(Of String, Object))
     Private ReadOnly names() As String = {"uid", "password", "Sbtoken", "Sbrfresh", "pkey", "pukey", "email", "clientguid", "active"}
@@ -82,7 +81,7 @@ Friend Module World
                 f.DialogResult = DialogResult.OK
             ElseIf TypeOf f Is Alroria.encDialog Then
                 Dialogs.Add(CType(f, Alroria.encDialog).TextBox2.Text)
-                f.DialogResult = KeepAnswer
+                f.DialogResult = DialogResult.Cancel
             ElseIf f.GetType().Name.Contains("MessageBox") Then
                 Dialogs.Add("MessageBox")
                 f.Close()
