@@ -6,10 +6,14 @@ Public Class activation
     Public Function activate(ByVal email As String, ByVal password As String) As Boolean
         Dim keys As New rsakeys
         Dim clientguid As String = System.Guid.NewGuid().ToString()
+        Dim oldpkey As String = My.Settings.pkey, oldpukey As String = My.Settings.pukey
         Dim reply As String = New restapi().outlookregister(email, password, keys.getpublic(), clientguid)
         Dim json As New Chilkat.JsonObject
         json.Load(reply)
         If json.StringOf("status") <> "True" Then
+            My.Settings.pkey = oldpkey
+            My.Settings.pukey = oldpukey
+            My.Settings.Save()
             Dim ridreport As New erroreport
             ridreport.errdisplay("AlroRia error: " & If(json.StringOf("mess"), reply))
             Return False

@@ -12,11 +12,13 @@ Public Class KdmTests
         Assert.True(CBool(Settings.active))
         Assert.True(CInt(Settings.uid) > 0)
         Assert.Equal("Pw-" & Bob, New Alroria.HardwareKeyProvider().dectext(Settings.password))
-        Dim uid As String = Settings.uid
+        Dim uid As String = Settings.uid, pkey As String = Settings.pkey, pukey As String = Settings.pukey
         Dim ok As Boolean = True
         OnUi(Sub() ok = New Alroria.activation().activate(Bob, "wrong"))
         Assert.False(ok)
         Assert.Equal(uid, Settings.uid)
+        Assert.Equal(pkey, Settings.pkey)
+        Assert.Equal(pukey, Settings.pukey)
         Assert.Contains(Dialogs, Function(d) d.Contains("wrong password"))
     End Sub
 
