@@ -132,7 +132,14 @@ Public Class restapi
         http.Accept = "application/json"
         Dim url1 As String = sbapiurl & "auth/VerifyJWT"
         Dim resp As Chilkat.HttpResponse = http.PostJson2(url1, "application/json", jsonVal)
-        Return checkapiresponse(resp)
+        Dim reply As String = checkapiresponse(resp)
+        json.Load(reply)
+        If json.StringOf("status") = "True" Then
+            My.Settings.Sbtoken = mypass.enctext(json.StringOf("token"))
+            My.Settings.Sbrfresh = mypass.enctext(json.StringOf("refresh"))
+            My.Settings.Save()
+        End If
+        Return reply
 
     End Function
 

@@ -23,12 +23,17 @@ Public Class KdmTests
     End Sub
 
     ' The renewal retires the old token, so it runs as an identity of its own.
-    <Fact> Public Sub J13TokenrenewGivesNewToken()
+    <Fact> Public Sub J13TokenrenewKeepsNewTokenForLaterRequests()
         Become("dave@example.com")
+        Dim old As String = New Alroria.HardwareKeyProvider().dectext(Settings.Sbtoken)
         Dim reply As New Chilkat.JsonObject
         reply.Load(New Alroria.restapi().Tokenrenew())
         Assert.Equal("True", reply.StringOf("status"))
-        Assert.NotEqual(New Alroria.HardwareKeyProvider().dectext(Settings.Sbtoken), reply.StringOf("token"))
+        Assert.NotEqual(old, reply.StringOf("token"))
+        Settings.polID = "1"
+        Dim policy As New Chilkat.JsonObject
+        policy.Load(New Alroria.restapi().PolicyUpdatecore())
+        Assert.Equal("True", policy.StringOf("status"))
     End Sub
 
     <Fact> Public Sub J14PolicyUpdatecoreGivesCompanyPolicy()
