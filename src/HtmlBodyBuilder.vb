@@ -64,7 +64,7 @@ Public Class HtmlBodyBuilder
 </head>
 <body bgcolor="#e4e4e4">
 <table width="80%" border="1" align="center">
-''<tr bgcolor="#0abee3"><th height="65" class="tabletitle" scope="col">AlroRia Encrypted E-mail</th></tr>
+<tr bgcolor="#0abee3"><th height="65" class="tabletitle" scope="col">AlroRia Encrypted E-mail</th></tr>
 <tr bgcolor="#606060" class="tabletitle" scope="col"><td height="26">Email ID : [id]</td></tr>
 <tr><td height="150" bgcolor="#ffffff"> You have received AlroRia encrypted e-mail, to decrypt your e-mail please open this email (not in preview mode) and use right side window for further  instructions, or click <a href="[kdm]">[kdmname]</a> to download and install AlroRia Outlook software.</td></tr>
 <tr bgcolor="#707070" class="tablefooter" scope="col"><td height="26">"A Solution Designed For Business People"</td></tr>

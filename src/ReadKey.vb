@@ -27,7 +27,7 @@ Public Class readkey
             success = xml1.LoadXmlFile(destination + "\key.xml")
             Dim newkey As String = xml1.GetChildContent("key")
             zip.CloseZip()
-            ReadKeyFromZip = newkey
+            ReadKeyFromZip = If(success, newkey, "error")
         Else
             zip.CloseZip()
             ReadKeyFromZip = "error"
@@ -61,7 +61,7 @@ Public Class readkey
             Dim xml1 As New Chilkat.Xml
             ' Load an XML file into the XML object...
             success = xml1.LoadXmlFile(destination + "\key.xml")
-            dic.Add("error", "")
+            dic.Add("error", If(success, "", "error"))
             dic.Add("Key", xml1.GetChildContent("key"))
             dic.Add("Type", xml1.GetChildContent("Type"))
 
@@ -100,7 +100,7 @@ Public Class readkey
             Dim xml1 As New Chilkat.Xml
             ' Load an XML file into the XML object...
             success = xml1.LoadXmlFile(destination + "\key.xml")
-            aKey(0) = "success"
+            aKey(0) = If(success, "success", "error: can't read key data")
             aKey(1) = xml1.GetChildContent("MID")
             aKey(2) = xml1.GetChildContent("ServerID")
 

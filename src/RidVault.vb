@@ -4,7 +4,11 @@ Public Class ridvault
         oFolders = application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
         Dim sFolderName As String
         sFolderName = "RidVault"
-        oFolders.Folders.Add(sFolderName, Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
+        Try
+            oFolders.Folders.Add(sFolderName, Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
+        Catch er As Exception
+            oFolders = oFolders.Folders(sFolderName)
+        End Try
         Return True
     End Function
     Public Function closevault(application) As Boolean

@@ -109,6 +109,9 @@ Public Class restapi
         http.Accept = "application/json"
         Dim resp As Chilkat.HttpResponse = Nothing
         resp = http.PostJson3(My.Settings.aiurl, "application/json", json)
+        If resp Is Nothing Then
+            Return "Error: Network error , No AI response "
+        End If
         Dim sb As New Chilkat.StringBuilder
         resp.GetBodySb(sb)
         Dim json2 As New Chilkat.JsonObject

@@ -24,7 +24,7 @@ Public Class rsakeys
     Public Function rsadec(ByVal orgtext As String, ByVal privateKey As String) As String
         Dim rsa As New Chilkat.Rsa
         rsa.EncodingMode = "hex"
-        rsa.ImportPublicKey(privateKey)
+        rsa.ImportPrivateKey(privateKey)
         Dim usePrivateKey As Boolean
         usePrivateKey = True
         Return rsa.DecryptStringENC(orgtext, usePrivateKey)
@@ -56,7 +56,7 @@ Public Class rsakeys
         Dim pkey As String
 
         pkey = mypass.dectext(My.Settings.pkey)
-        rsa.ImportPublicKey(pkey)
+        rsa.ImportPrivateKey(pkey)
         Dim usePrivateKey As Boolean
         usePrivateKey = True
         Return rsa.DecryptStringENC(orgtext, usePrivateKey)

@@ -10,7 +10,7 @@ Public Class savecopy
         Dim codelist As Collection
         Dim stitle As String = ""
         Dim fText As String = item.subject
-        fText.ToLower()
+        fText = fText.ToLower()
         stitle = fText.Substring(fText.LastIndexOf(":") + 1)
 
         Dim reportsFolder As Outlook.MAPIFolder = application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderSentMail)

@@ -101,6 +101,7 @@ Public Class splitjoin
         Catch ex As Exception
             ridreport.errdisplay("AlroRia Error 111819: insufficient outlook rights (Join failed) , be sure that outlook work in administrator mode")
             ridreport.SendErrorReport("splitjoin", "Button2_Click", "collecting parts", ex.Message)
+            Exit Sub
         End Try
         Try
             Dim keyreader As New readkey
@@ -192,7 +193,9 @@ Public Class splitjoin
             End Select
         Catch ex As Exception
             Dim ridreport As New erroreport
+            ridreport.errdisplay("AlroRia error: " & ex.Message)
             ridreport.SendErrorReport("splitjoin", "filesplit", "zip splitter main error function", ex.Message)
+            Button2.Visible = True
         End Try
 
     End Sub
@@ -205,6 +208,7 @@ Public Class splitjoin
         Dim myGraphicsDraw = New GraphicsRenderer(onDrawingStream, Brushes.Black, Brushes.White)
         Dim myMemoryStream = New MemoryStream()
         myGraphicsDraw.WriteToStream(urlQRCode.Matrix, Imaging.ImageFormat.Png, myMemoryStream)
+        myMemoryStream.Position = 0
 
         'Image is ready for displaying
         Return Image.FromStream(myMemoryStream)
@@ -306,6 +310,7 @@ Public Class splitjoin
             success = myzip.OpenZip(masterzip)
             If (success <> True) Then
                 ridreport.errdisplay("AlroRia error 111821:  insufficient outlook rights , be sure that outlook work in administrator mode")
+                Exit Sub
             End If
 
             Dim passwordaes As String = zippaszzword
@@ -320,12 +325,17 @@ Public Class splitjoin
 
             Dim jfake As Long = myzip.Unzip(tempfolder)
 
-            For i As Integer = 1 To item.Attachments.Count()
-                item.Attachments.Remove(1)
-            Next
             ' Call the OpenXml method which returns an object of type Chilkat.Xml.
             Dim onlinexml As Chilkat.Xml = New Chilkat.Xml
             success = onlinexml.LoadXmlFile(tempfolder & "\s4smessage.xml")
+            If (success <> True) Then
+                ridreport.errdisplay("AlroRia error: can't read the XML data file")
+                myzip.CloseZip()
+                Exit Sub
+            End If
+            For i As Integer = 1 To item.Attachments.Count()
+                item.Attachments.Remove(1)
+            Next
             Dim mydir As New DirectoryInfo(tempfolder)
             Dim ridfiles As FileInfo() = mydir.GetFiles()
             Dim myhash As New HashHelper
@@ -352,9 +362,6 @@ Public Class splitjoin
                 End If
             Next
 
-            If (success <> True) Then
-                ridreport.errdisplay("AlroRia error: can't read the XML data file")
-            End If
             item.Subject = onlinexml.GetChildContent("subject")
             item.HTMLBody = onlinexml.GetChildContent("body")
             item.To = onlinexml.GetChildContent("eto")

@@ -218,14 +218,20 @@ Public Class ssldecrypt
             Dim unzipcount As Long
             unzipcount = zip.Unzip(maintemppath)
 
+            Dim xDoc As Chilkat.Xml
+            xDoc = New Chilkat.Xml
+            success = xDoc.LoadXmlFile(maintemppath & "\s4smessage.xml")
+            If success = False Then
+                ridreport.errdisplay("AlroRia error 206: can't read the XML data file")
+                zip.CloseZip()
+                Exit Sub
+            End If
+
             Dim attcount As Integer = myitem.Attachments.Count
             For i As Integer = 1 To attcount
                 myitem.Attachments.Remove(1)
             Next
 
-            Dim xDoc As Chilkat.Xml
-            xDoc = New Chilkat.Xml
-            success = xDoc.LoadXmlFile(maintemppath & "\s4smessage.xml")
             Dim strings As Array = New DirectoryInfo(maintemppath).GetFiles()
             Dim att1 As FileInfo
             Dim currentfilename As String
@@ -254,9 +260,6 @@ Public Class ssldecrypt
                 End If
             Next
 
-            If success = False Then
-                ridreport.errdisplay("AlroRia error 206: can't read the XML data file")
-            End If
             myitem.Subject = xDoc.GetChildContent("subject")
             myitem.HTMLBody = xDoc.GetChildContent("body")
             myitem.To = xDoc.GetChildContent("eto")
@@ -360,6 +363,7 @@ Public Class ssldecrypt
         Dim renderer As New GraphicsRenderer(myrender, Brushes.Black, Brushes.White)
         Dim myimg As MemoryStream = New MemoryStream
         renderer.WriteToStream(qrCode.Matrix, ImageFormat.Png, myimg)
+        myimg.Position = 0
         Return Image.FromStream(myimg)
     End Function
 

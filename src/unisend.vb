@@ -451,9 +451,9 @@ Public Class unisend
                     valpass = token.StringOf("password")
                     sendMethod = token.StringOf("Type")
                     sendwebguid = token.StringOf("swguid")
-                    ' A failed web recipient is only reported and the loop goes on. A failure on
-                    ' the zip route below returns True at once, after earlier recipients have
-                    ' already been sent their copies.
+                    ' A failed web recipient other than the last is only reported and the loop
+                    ' goes on. A failure of the last, or on the zip route below, returns True at
+                    ' once, after earlier recipients have already been sent their copies.
                     If sendMethod = "web" Then
                         Dim lastweb As Boolean = False
                         ' Only the last token may rewrite item, since earlier iterations still
@@ -464,6 +464,11 @@ Public Class unisend
                         Dim systate As Boolean = sendmultiweb(item, application, email, valpass, emailid, sendwebguid, lastweb)
                         If systate = True Then
                             ridreport.errdisplay("AlroRia Error 112:   Couldn't send encrypted email to:  " + email)
+                            If lastweb = True Then
+                                System.IO.Directory.Delete(directorypath1, True)
+                                status = True
+                                Return status
+                            End If
                         End If
                     Else
                         Try
@@ -868,9 +873,9 @@ Public Class unisend
         Catch ex As Exception
             ridreport.errdisplay("AlroRia error 126:  insufficient outlook rights , be sure that outlook work in administrator mode")
             ridreport.SendErrorReport("unisend", "sendmultiweb", "final stage sending web message", ex.Message)
-            ' This removes all of RIDSMStemp, not only this recipient's folder.
-            If System.IO.Directory.Exists(tempdir) = True Then
-                System.IO.Directory.Delete(tempdir, True)
+            ' Only this recipient's folder is removed; the caller's shared folder stays.
+            If System.IO.Directory.Exists(directorypath) = True Then
+                System.IO.Directory.Delete(directorypath, True)
             End If
             status = True
             Return status

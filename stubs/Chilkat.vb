@@ -674,8 +674,12 @@ Namespace Chilkat
             Return k.ToXmlString(False)
         End Function
 
-        ' Takes any .NET key XML, private parts included.
+        ' Takes .NET key XML and keeps its public parts only.
         Public Function ImportPublicKey(xml As String) As Boolean
+            Return ImportPrivateKey(xml) AndAlso ImportPrivateKey(k.ToXmlString(False))
+        End Function
+
+        Public Function ImportPrivateKey(xml As String) As Boolean
             Try
                 k.FromXmlString(xml)
                 Return True

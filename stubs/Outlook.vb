@@ -180,8 +180,9 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        ' Creates the folder, or gives the existing one.
+        ' Creates the folder; a name that exists throws, as in Outlook.
         Public Function Add(Name As String, Optional Type As Object = Nothing) As MAPIFolder
+            If Directory.Exists(Path.Combine(Parent.Dir, Name)) Then Throw New System.Runtime.InteropServices.COMException("Cannot create the folder " & Name & ".")
             Return New MAPIFolder(Parent.App, Path.Combine(Parent.Dir, Name))
         End Function
     End Class

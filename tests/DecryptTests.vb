@@ -112,7 +112,22 @@ Public Class DecryptTests
         Assert.False(Windows.Forms.Application.OpenForms.OfType(Of Alroria.PaciForm).Any(Function(f) f.Visible))
     End Sub
 
-    ' A changed archive and inactive settings decrypt nothing.
+    ' Packs archive again as unisend does, without its message file.
+    Private Shared Sub DropMessageFile(ByVal archive As String, ByVal eid As String)
+        Dim password As String = New Alroria.randgen().zippass(KdmMessage(eid, "password"))
+        Dim dir As String = SendTests.Unzip(archive, password)
+        File.Delete(Path.Combine(dir, "s4smessage.xml"))
+        File.Delete(Path.Combine(dir, "key.xml"))
+        Dim zip As New Chilkat.Zip With {.Encryption = 4, .EncryptKeyLength = 256, .AppendFromDir = dir}
+        zip.NewZip(archive)
+        zip.SetPassword(password)
+        zip.AppendFiles("*", True)
+        Assert.True(zip.WriteZipAndClose())
+        Assert.True(New Alroria.offline().addkey(eid, "SSL", eid, archive))
+    End Sub
+
+    ' A changed archive, inactive settings and an archive without its message file decrypt nothing;
+    ' the last keeps its archive.
     <Fact> Public Sub ChangedArchiveAndInactiveSettingsDecryptNothing()
         Dim item = Received("Tampered", "ssl")
         Dim subject As String = item.Subject
@@ -132,6 +147,16 @@ Public Class DecryptTests
         Assert.Contains("MessageBox", Dialogs)
         Assert.Equal(subject, item.Subject)
         Assert.Equal(1, item.Attachments.Count)
+        item = Received("Incomplete", "ssl")
+        Dim archive As String = SendTests.SaveArchive(item)
+        DropMessageFile(archive, Eid(item))
+        item.Attachments.Remove(1)
+        item.Attachments.Add(archive)
+        item.Subject = "SSL:" & New Alroria.randgen().hashpass(New Alroria.HashHelper().chash(archive))
+        OnUi(Sub() Open(Of Alroria.ssldecrypt)(item).Button2.PerformClick())
+        Assert.Contains("AlroRia error 206: can't read the XML data file", Dialogs)
+        Assert.StartsWith("SSL:", item.Subject)
+        Assert.Equal(Path.GetFileName(archive), item.Attachments(1).FileName)
     End Sub
 
     ' With a small part size the archive goes out in parts that splitjoin can join.
@@ -180,5 +205,29 @@ Public Class DecryptTests
              End Sub)
         CheckRestored(last, "Joined", subject.Split(":"c)(1))
         Assert.DoesNotContain(Inbox(New Outlook.Application).Cast(Of Outlook.MailItem), Function(m) m.Subject = subject)
+    End Sub
+
+    ' Parts whose joined archive lacks its message file show the error, and every part stays as it came.
+    <Fact> Public Sub J10JoinedArchiveWithoutMessageFileKeepsParts()
+        Dim parts = SplitReceived("Incomplete", "ssl")
+        Dim fields() As String = parts(0).Subject.Split(":"c)
+        Dim dir As String = Path.Combine(Root, "parts-" & fields(1))
+        Directory.CreateDirectory(dir)
+        For Each part In parts
+            part.Attachments(1).SaveAsFile(Path.Combine(dir, part.Attachments(1).FileName))
+        Next
+        Dim joined As String = Path.Combine(dir, fields(3) & ".zip")
+        Assert.True(New Chilkat.FileAccess().ReassembleFile(dir, fields(3), "zip", joined))
+        DropMessageFile(joined, fields(1))
+        Dim size As Integer = CInt(Math.Ceiling(New FileInfo(joined).Length / parts.Length))
+        Assert.True(New Chilkat.FileAccess().SplitFile(joined, fields(3), "zip", size, Path.Combine(dir, "again")))
+        For i As Integer = 0 To parts.Length - 1
+            parts(i).Attachments.Remove(1)
+            parts(i).Attachments.Add(Path.Combine(dir, "again", fields(3) & (i + 1) & ".zip"))
+            parts(i).Save()
+        Next
+        OnUi(Sub() Open(Of Alroria.splitjoin)(parts.Last()).Button2.PerformClick())
+        Assert.Contains("AlroRia error: can't read the XML data file", Dialogs)
+        Assert.Equal(parts.Length, Inbox(New Outlook.Application).Cast(Of Outlook.MailItem).Count(Function(m) m.Subject = parts(0).Subject And m.Attachments.Count = 1))
     End Sub
 End Class

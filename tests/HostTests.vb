@@ -39,12 +39,14 @@ Public Class HostTests
         Assert.True(New Alroria.savecopy().emailsave(item, app))
         Dim copies = app.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderSentMail).Folders("Plain copies").Items
         Dim copy As Outlook.MailItem = copies(copies.Count)
-        Assert.Equal("Copy: Budget", copy.Subject)
+        Assert.Equal("Copy: budget", copy.Subject)
         Assert.Equal(2, copy.Attachments.Count)
     End Sub
 
+    ' A second opening finds the folder that the first made.
     <Fact> Public Sub J18OpenvaultMakesRidVault()
         Dim app = Host()
+        Assert.True(New Alroria.ridvault().openvault(app))
         Assert.True(New Alroria.ridvault().openvault(app))
         Assert.Equal("RidVault", app.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox).Folders("RidVault").Name)
     End Sub

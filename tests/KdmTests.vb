@@ -63,6 +63,8 @@ Public Class KdmTests
 
     <Fact> Public Sub J16AIrequestAnswersFromMessage()
         Assert.Contains("how are keys kept", New Alroria.restapi().AIrequest("how are keys kept"))
+        Settings.aiurl = "http://127.0.0.1:1/v1/chat/completions"
+        Assert.Equal("Error: Network error , No AI response ", New Alroria.restapi().AIrequest("unanswered"))
     End Sub
 
     <Fact> Public Sub J20CertificatePinRefusesOtherCertificate()

@@ -24,7 +24,7 @@ Public Class SendTests
         Return Path.Combine(dir, att.FileName)
     End Function
 
-    Private Shared Function Unzip(ByVal archive As String, ByVal password As String) As String
+    Friend Shared Function Unzip(ByVal archive As String, ByVal password As String) As String
         Dim dir As String = archive & ".out"
         Dim zip As New Chilkat.Zip
         Assert.True(zip.OpenZip(archive))
