@@ -166,21 +166,29 @@ Public Class DecryptTests
         Return Inbox(bobs).Cast(Of Outlook.MailItem).Where(Function(m) m.Subject = item.Subject).ToArray()
     End Function
 
+    ' Saves the parts' archives to a new folder and joins them there; gives the joined archive.
+    Private Shared Function JoinParts(ByVal parts As Outlook.MailItem()) As String
+        Dim fields() As String = parts(0).Subject.Split(":"c)
+        Dim dir As String = Path.Combine(Root, "parts-" & fields(1))
+        Directory.CreateDirectory(dir)
+        For Each part In parts
+            part.Attachments(1).SaveAsFile(Path.Combine(dir, part.Attachments(1).FileName))
+        Next
+        Dim joined As String = Path.Combine(dir, fields(3) & ".zip")
+        Assert.True(New Chilkat.FileAccess().ReassembleFile(dir, fields(3), "zip", joined))
+        Return joined
+    End Function
+
     <Fact> Public Sub J4SplitsLargeArchiveIntoParts()
         Dim parts = SplitReceived("Large", "ssl")
         Dim fields() As String = parts(0).Subject.Split(":"c)
         Assert.Equal(CInt(fields(2)), parts.Length)
         Assert.True(parts.Length > 3)
-        Dim dir As String = Path.Combine(Root, "parts-" & fields(1))
-        Directory.CreateDirectory(dir)
         For i As Integer = 0 To parts.Length - 1
             Assert.Contains("Part Number: " & (i + 1) & " / from: " & parts.Length & " Parts", parts(i).HTMLBody)
-            Dim att As Outlook.Attachment = parts(i).Attachments(1)
-            att.SaveAsFile(Path.Combine(dir, att.FileName))
         Next
-        Dim joined As String = Path.Combine(dir, fields(3) & ".zip")
-        Assert.True(New Chilkat.FileAccess().ReassembleFile(dir, fields(3), "zip", joined))
-        Assert.Equal(fields(1), New Alroria.readkey().ReadKeyArray(joined, dir)(1))
+        Dim joined As String = JoinParts(parts)
+        Assert.Equal(fields(1), New Alroria.readkey().ReadKeyArray(joined, Path.GetDirectoryName(joined))(1))
     End Sub
 
     ' With a part missing splitjoin only says how many arrived; with all parts its sms path decrypts
@@ -211,13 +219,8 @@ Public Class DecryptTests
     <Fact> Public Sub J10JoinedArchiveWithoutMessageFileKeepsParts()
         Dim parts = SplitReceived("Incomplete", "ssl")
         Dim fields() As String = parts(0).Subject.Split(":"c)
-        Dim dir As String = Path.Combine(Root, "parts-" & fields(1))
-        Directory.CreateDirectory(dir)
-        For Each part In parts
-            part.Attachments(1).SaveAsFile(Path.Combine(dir, part.Attachments(1).FileName))
-        Next
-        Dim joined As String = Path.Combine(dir, fields(3) & ".zip")
-        Assert.True(New Chilkat.FileAccess().ReassembleFile(dir, fields(3), "zip", joined))
+        Dim joined As String = JoinParts(parts)
+        Dim dir As String = Path.GetDirectoryName(joined)
         DropMessageFile(joined, fields(1))
         Dim size As Integer = CInt(Math.Ceiling(New FileInfo(joined).Length / parts.Length))
         Assert.True(New Chilkat.FileAccess().SplitFile(joined, fields(3), "zip", size, Path.Combine(dir, "again")))
