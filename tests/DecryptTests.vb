@@ -2,8 +2,8 @@ Imports System.IO
 Imports Xunit
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
-' Decrypting from the pane that the add-in docks beside an opened message (J5–J9) and split messages
-' (J4, J10), against the KDM stand-in and its SMS, phone and partner stand-ins.
+' Decrypting from the pane that the add-in docks beside an opened message, and joining split messages,
+' against the KDM stand-in and its SMS, phone and partner stand-ins.
 Public Class DecryptTests
     Public Sub New()
         Become(Bob)
@@ -38,7 +38,7 @@ Public Class DecryptTests
         Return Path.GetFileNameWithoutExtension(item.Attachments.Cast(Of Outlook.Attachment).Single(Function(a) a.FileName.EndsWith(".zip")).FileName)
     End Function
 
-    <Fact> Public Sub J5SslKeyDecryptsAtOnceAndAsksToKeep()
+    <Fact> Public Sub SslKeyDecryptsAtOnceAndAsksToKeep()
         Dim item = Received("Quarterly", "ssl")
         Dim id As String = Eid(item)
         Settings.keep = "Yes"
@@ -47,7 +47,7 @@ Public Class DecryptTests
         Assert.Contains("Do you want to keep This email Encrypted in your inbox", Dialogs)
     End Sub
 
-    <Fact> Public Sub J6SmsKeyDecryptsWithOutboxCodeOnly()
+    <Fact> Public Sub SmsKeyDecryptsWithOutboxCodeOnly()
         Dim item = Received("Texted", "sms")
         Dim id As String = Eid(item)
         Dim pane As Alroria.ssldecrypt = Nothing
@@ -66,7 +66,7 @@ Public Class DecryptTests
         CheckRestored(item, "Texted", id)
     End Sub
 
-    <Fact> Public Sub J7TfaKeyDecryptsWithTotpCodeOnly()
+    <Fact> Public Sub TfaKeyDecryptsWithTotpCodeOnly()
         Dim item = Received("Timed", "ssl")
         Dim id As String = Eid(item)
         Dim secret As String = Kdm.SetMode(Bob, "tfa")
@@ -88,7 +88,7 @@ Public Class DecryptTests
     End Sub
 
     ' The QR window shows; the phone stand-in reads it from a picture and answers on the realtime channel.
-    <Fact> Public Sub J8RealAxsKeyDecryptsOnPhoneReply()
+    <Fact> Public Sub RealAxsKeyDecryptsOnPhoneReply()
         Dim item = Received("Phoned", "RealAXS")
         Dim id As String = Eid(item)
         Dim qr As String = Path.Combine(Root, "qr-" & id & ".png")
@@ -104,7 +104,7 @@ Public Class DecryptTests
     End Sub
 
     ' PaciForm shows; the partner stand-in's approval arrives on the realtime channel.
-    <Fact> Public Sub J9CidKeyDecryptsOnPartnerApproval()
+    <Fact> Public Sub CidKeyDecryptsOnPartnerApproval()
         Dim item = Received("Approved", "CID")
         Dim id As String = Eid(item)
         OnUi(Sub() Open(Of Alroria.ssldecrypt)(item).Button2.PerformClick())
@@ -179,7 +179,7 @@ Public Class DecryptTests
         Return joined
     End Function
 
-    <Fact> Public Sub J4SplitsLargeArchiveIntoParts()
+    <Fact> Public Sub SplitsLargeArchiveIntoParts()
         Dim parts = SplitReceived("Large", "ssl")
         Dim fields() As String = parts(0).Subject.Split(":"c)
         Assert.Equal(CInt(fields(2)), parts.Length)
@@ -193,7 +193,7 @@ Public Class DecryptTests
 
     ' With a part missing splitjoin only says how many arrived; with all parts its sms path decrypts
     ' with the outbox code, reports done for the key's id and deletes the other parts.
-    <Fact> Public Sub J10JoinsPartsAndDecrypts()
+    <Fact> Public Sub JoinsPartsAndDecrypts()
         Dim parts = SplitReceived("Joined", "sms")
         Dim subject As String = parts(0).Subject
         Dim inboxfolder As Outlook.MAPIFolder = parts(0).Parent
@@ -216,7 +216,7 @@ Public Class DecryptTests
     End Sub
 
     ' Parts whose joined archive lacks its message file show the error, and every part stays as it came.
-    <Fact> Public Sub J10JoinedArchiveWithoutMessageFileKeepsParts()
+    <Fact> Public Sub JoinedArchiveWithoutMessageFileKeepsParts()
         Dim parts = SplitReceived("Incomplete", "ssl")
         Dim fields() As String = parts(0).Subject.Split(":"c)
         Dim joined As String = JoinParts(parts)

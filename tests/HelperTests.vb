@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Security.Cryptography
 Imports Xunit
 
-' The public helpers that every job rests on (J21), through the add-in's own classes.
+' The public helpers that every job rests on, through the add-in's own classes.
 Public Class HelperTests
     Public Sub New()
         Become(Alice)

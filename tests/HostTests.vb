@@ -4,7 +4,7 @@ Imports Outlook = Microsoft.Office.Interop.Outlook
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-' The add-in's start in the host, and the jobs that lean on the host alone (J17, J18, J19).
+' The add-in's start in the host, and the jobs that lean on the host alone.
 Public Class HostTests
     Public Sub New()
         Become(Alice)
@@ -32,7 +32,7 @@ Public Class HostTests
         Assert.DoesNotContain(Inbox(New Outlook.Application).Cast(Of Outlook.MailItem), Function(m) m.Subject = "Start")
     End Sub
 
-    <Fact> Public Sub J17SavecopyKeepsPlainCopy()
+    <Fact> Public Sub SavecopyKeepsPlainCopy()
         Settings.Savefolder = "Plain copies"
         Dim app = Host()
         Dim item = Compose(app, Bob, "Project: Budget")
@@ -44,14 +44,14 @@ Public Class HostTests
     End Sub
 
     ' A second opening finds the folder that the first made.
-    <Fact> Public Sub J18OpenvaultMakesRidVault()
+    <Fact> Public Sub OpenvaultMakesRidVault()
         Dim app = Host()
         Assert.True(New Alroria.ridvault().openvault(app))
         Assert.True(New Alroria.ridvault().openvault(app))
         Assert.Equal("RidVault", app.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox).Folders("RidVault").Name)
     End Sub
 
-    <Fact> Public Sub J19ValidateKnowsOwnAccountOnly()
+    <Fact> Public Sub ValidateKnowsOwnAccountOnly()
         Dim accounts As New Alroria.accounts
         Assert.True(accounts.validate(Alice))
         Assert.False(accounts.validate(Bob))

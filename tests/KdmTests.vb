@@ -1,13 +1,13 @@
 Imports System.IO
 Imports Xunit
 
-' The jobs that talk to the KDM alone (J12–J16, J20), against the KDM stand-in.
+' The jobs that talk to the KDM alone, against the KDM stand-in.
 Public Class KdmTests
     Public Sub New()
         Become(Alice)
     End Sub
 
-    <Fact> Public Sub J12ActivationStoresSettingsAndRefusesWrongPassword()
+    <Fact> Public Sub ActivationStoresSettingsAndRefusesWrongPassword()
         Become(Bob)
         Assert.True(CBool(Settings.active))
         Assert.True(CInt(Settings.uid) > 0)
@@ -23,7 +23,7 @@ Public Class KdmTests
     End Sub
 
     ' The renewal retires the old token, so it runs as an identity of its own.
-    <Fact> Public Sub J13TokenrenewKeepsNewTokenForLaterRequests()
+    <Fact> Public Sub TokenrenewKeepsNewTokenForLaterRequests()
         Become("dave@example.com")
         Dim old As String = New Alroria.HardwareKeyProvider().dectext(Settings.Sbtoken)
         Dim reply As New Chilkat.JsonObject
@@ -36,7 +36,7 @@ Public Class KdmTests
         Assert.Equal("True", policy.StringOf("status"))
     End Sub
 
-    <Fact> Public Sub J14PolicyUpdatecoreGivesCompanyPolicy()
+    <Fact> Public Sub PolicyUpdatecoreGivesCompanyPolicy()
         Settings.polID = "1"
         Dim reply As New Chilkat.JsonObject
         reply.Load(New Alroria.restapi().PolicyUpdatecore())
@@ -44,7 +44,7 @@ Public Class KdmTests
         Assert.Equal("1", reply.StringOf("PID"))
     End Sub
 
-    <Fact> Public Sub J15ErrorReportReachesKdmWithValidRechmac()
+    <Fact> Public Sub ErrorReportReachesKdmWithValidRechmac()
         Dim reports As String = Path.Combine(Root, "kdm", "reports")
         Dim before As Integer = Directory.GetFiles(reports).Length
         Host()
@@ -56,18 +56,18 @@ Public Class KdmTests
         Assert.Contains("details", report)
     End Sub
 
-    <Fact> Public Sub J15ErrdisplayShowsMessage()
+    <Fact> Public Sub ErrdisplayShowsMessage()
         OnUi(Sub() Call New Alroria.erroreport().errdisplay("shown to the user"))
         Assert.Contains("shown to the user", Dialogs)
     End Sub
 
-    <Fact> Public Sub J16AIrequestAnswersFromMessage()
+    <Fact> Public Sub AIrequestAnswersFromMessage()
         Assert.Contains("how are keys kept", New Alroria.restapi().AIrequest("how are keys kept"))
         Settings.aiurl = "http://127.0.0.1:1/v1/chat/completions"
         Assert.Equal("Error: Network error , No AI response ", New Alroria.restapi().AIrequest("unanswered"))
     End Sub
 
-    <Fact> Public Sub J20CertificatePinRefusesOtherCertificate()
+    <Fact> Public Sub CertificatePinRefusesOtherCertificate()
         Dim dir As String = Path.Combine(Root, "tls")
         Directory.CreateDirectory(dir)
         Run("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout k.pem -out c.pem -days 2 -subj /CN=127.0.0.1", dir).WaitForExit()

@@ -3,8 +3,8 @@ Imports System.Text.RegularExpressions
 Imports Xunit
 Imports Outlook = Microsoft.Office.Interop.Outlook
 
-' Sending encrypted through the add-in's start (ItemSend -> unisend) against the KDM stand-in: J1, J2, J3,
-' and the refusals.
+' Sending encrypted through the add-in's start (ItemSend -> unisend) against the KDM stand-in: one
+' recipient by archive or web page, several recipients, and the refusals.
 Public Class SendTests
     Public Sub New()
         Become(Bob)
@@ -76,19 +76,19 @@ Public Class SendTests
         Assert.True(File.Exists(Path.Combine(dir, "attachments", "report.pdf")))
     End Sub
 
-    <Fact> Public Sub J1ArchiveRouteToOneRecipient()
+    <Fact> Public Sub ArchiveRouteToOneRecipient()
         Send(Bob, "Budget")
         Become(Bob)
         CheckArchiveRoute(Latest("SSL:"), "Budget")
     End Sub
 
-    <Fact> Public Sub J2WebRouteToOneRecipient()
+    <Fact> Public Sub WebRouteToOneRecipient()
         Send(Carol, "Plan")
         Become(Carol)
         CheckWebRoute(Latest("SW:"), Carol, "Plan")
     End Sub
 
-    <Fact> Public Sub J3ThreeMixedRecipients()
+    <Fact> Public Sub ThreeMixedRecipients()
         Send(Bob & ";" & Carol & "; erin@example.com", "Team")
         Become(Bob)
         CheckArchiveRoute(Latest("SSL:"), "Team")
