@@ -6,12 +6,8 @@ Public Class AESenc
         crypt.CryptAlgorithm = "aes"
         crypt.CipherMode = "cbc"
         crypt.KeyLength = 256
-        Dim encodedKey As String
-        encodedKey = hexKey
-        crypt.SetEncodedKey(encodedKey, "hex")
-        Dim encodedIV As String
-        encodedIV = hexiv
-        crypt.SetEncodedIV(encodedIV, "hex")
+        crypt.SetEncodedKey(hexKey, "hex")
+        crypt.SetEncodedIV(hexiv, "hex")
         crypt.Charset = "utf-8"
 
 

@@ -67,16 +67,13 @@ Public Class HardwareKeyProvider
     End Function
     Public Function enctext(ByVal etext As String) As String
 
-        Dim strSeala As String
         Dim crypto As New Chilkat.Crypt2
         crypto.EncodingMode = "Base64"
         crypto.CryptAlgorithm = "aes"
         crypto.CipherMode = "cbc"
         crypto.KeyLength = 256
 
-        Dim Hw As New HardwareKeyProvider
-        strSeala = Hw.GetHardwareId
-        crypto.SecretKey = crypto.GenerateSecretKey(strSeala)
+        crypto.SecretKey = crypto.GenerateSecretKey(GetHardwareId())
 
         ' Encrypt a string and get the result in a Base64 encoded string.
         enctext = crypto.EncryptStringENC(etext)
@@ -84,16 +81,13 @@ Public Class HardwareKeyProvider
     End Function
     Public Function encpupkey(ByVal etext As String) As String
 
-        Dim strSeala As String
         Dim crypto As New Chilkat.Crypt2
         crypto.EncodingMode = "hex"
         crypto.CryptAlgorithm = "aes"
         crypto.CipherMode = "cbc"
         crypto.KeyLength = 256
 
-        Dim Hw As New HardwareKeyProvider
-        strSeala = Hw.GetHardwareId
-        crypto.SecretKey = crypto.GenerateSecretKey(strSeala)
+        crypto.SecretKey = crypto.GenerateSecretKey(GetHardwareId())
 
         ' Encrypt a string and get the result in a hex encoded string.
         encpupkey = crypto.EncryptStringENC(etext)
@@ -101,16 +95,13 @@ Public Class HardwareKeyProvider
     End Function
     Public Function dectext(ByVal dtext As String) As String
 
-        Dim strSeala As String
         Dim crypto As New Chilkat.Crypt2
         crypto.EncodingMode = "Base64"
         crypto.CryptAlgorithm = "aes"
         crypto.CipherMode = "cbc"
         crypto.KeyLength = 256
 
-        Dim Hw As New HardwareKeyProvider
-        strSeala = Hw.GetHardwareId
-        crypto.SecretKey = crypto.GenerateSecretKey(strSeala)
+        crypto.SecretKey = crypto.GenerateSecretKey(GetHardwareId())
 
         ' Decrypt a Base64 encoded string.
         dectext = crypto.DecryptStringENC(dtext)

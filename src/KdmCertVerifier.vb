@@ -11,17 +11,17 @@ Public Class KdmCertVerifier
             Return False
         Else
             Dim spkifp As String
-            Dim verifystring As String
+            Dim spkisalt As String
             Dim computehashkey As String
             spkifp = cert.GetSpkiFingerprint("sha256", "base64")
 
             ' The SPKI salt should be kept secret
-            verifystring = "YOUR_SPKI_SALT"
+            spkisalt = "YOUR_SPKI_SALT"
 
             Dim knownhash As String
             knownhash = "RhzSenwMKyohdk4/VTepmldtxFfijBiVlEVvkNFBUjfrdHwcmfCmA0ylCQsVvysCtj/1gSnpfBGAGXvk82fw9Q=="
 
-            computehashkey = hashpass(spkifp, verifystring)
+            computehashkey = hashpass(spkifp, spkisalt)
             Console.WriteLine(knownhash)
             Console.WriteLine(computehashkey)
             If computehashkey = knownhash Then

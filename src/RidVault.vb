@@ -1,13 +1,13 @@
 Public Class ridvault
     Public Function openvault(application) As Boolean
-        Dim oFolders As Microsoft.Office.Interop.Outlook.MAPIFolder
-        oFolders = application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
+        Dim folder As Microsoft.Office.Interop.Outlook.MAPIFolder
+        folder = application.GetNamespace("MAPI").GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
         Dim sFolderName As String
         sFolderName = "RidVault"
         Try
-            oFolders.Folders.Add(sFolderName, Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
+            folder.Folders.Add(sFolderName, Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
         Catch er As Exception
-            oFolders = oFolders.Folders(sFolderName)
+            folder = folder.Folders(sFolderName)
         End Try
         Return True
     End Function

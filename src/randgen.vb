@@ -4,12 +4,11 @@ Public Class randgen
     Public Function newrand() As String
         Dim strRandom As String = String.Empty
         Dim strEmail As String = String.Empty
-        Dim strMessageToDisplay As String = String.Empty
         'The length of the password (20)
         Dim intLength As Integer = 20
 
         'The different characters that can be used in building up a password.
-        Dim dupl As String = "abcdefghijkmnopqrstuvwxyz0123456789"
+        Dim chars As String = "abcdefghijkmnopqrstuvwxyz0123456789"
 
 
         Dim rng As RNGCryptoServiceProvider = New RNGCryptoServiceProvider()
@@ -18,22 +17,22 @@ Public Class randgen
         ' The fill_block function accepts a byref array of data which we set
         ' as the variable data.
         rng.GetBytes(data)
-        Dim intMaxSize As Integer = dupl.Length
+        Dim intMaxSize As Integer = chars.Length
 
         ' Build the actual password so loop through data
         ' from first (0) to intLength (Max Size you requested)
         For i As Integer = 0 To intLength - 1
             ' Goes to the data.(i) place (ie the next slot)
             ' Divides it by the Max size possible (above)
-            ' Takes the remainder and picks that character from the 'dupl' string.
-            strRandom += dupl.Substring(Convert.ToInt32(data(i)) Mod intMaxSize, 1)
+            ' Takes the remainder and picks that character from the 'chars' string.
+            strRandom += chars.Substring(data(i) Mod intMaxSize, 1)
         Next
 
         ' take care of building the random 6 character email address
         Dim loopCount As Integer = 0
         Do Until loopCount = 6
 
-            strEmail += dupl.Substring(Convert.ToInt32(data(loopCount)) Mod intMaxSize, 1)
+            strEmail += chars.Substring(data(loopCount) Mod intMaxSize, 1)
             loopCount = loopCount + 1
         Loop
 
@@ -43,18 +42,16 @@ Public Class randgen
         Dim crypto As New Chilkat.Crypt2
         Dim secretKeyHex As String
 
-        crypto.KeyLength = "256"
+        crypto.KeyLength = 256
         secretKeyHex = crypto.GenEncodedSecretKey(password, "")
         Return secretKeyHex.Replace("A", "@").Replace("1", "!").Replace("4", "$").Replace("2", "?").Replace("8", "&")
     End Function
 
     Public Function hashpass(ByVal password As String) As String
         Dim crypto As New Chilkat.Crypt2
-        Dim secretKeyHex As String
 
-        crypto.KeyLength = "128"
-        secretKeyHex = crypto.GenEncodedSecretKey(password, "hex")
-        Return secretKeyHex
+        crypto.KeyLength = 128
+        Return crypto.GenEncodedSecretKey(password, "hex")
     End Function
 
     Public Function validatepass(ByVal pwd As String) As Boolean
@@ -84,12 +81,11 @@ Public Class randgen
     Public Function newname() As String
         Dim strRandom As String = String.Empty
         Dim strEmail As String = String.Empty
-        Dim strMessageToDisplay As String = String.Empty
         'The length of the name (20)
         Dim intLength As Integer = 20
 
         'The different characters that can be used in building up a name.
-        Dim dupl As String = "abcdefghijkmnopqrstuvwxyz"
+        Dim chars As String = "abcdefghijkmnopqrstuvwxyz"
 
 
         Dim rng As RNGCryptoServiceProvider = New RNGCryptoServiceProvider()
@@ -98,22 +94,22 @@ Public Class randgen
         ' The fill_block function accepts a byref array of data which we set
         ' as the variable data.
         rng.GetBytes(data)
-        Dim intMaxSize As Integer = dupl.Length
+        Dim intMaxSize As Integer = chars.Length
 
         ' Build the actual name so loop through data
         ' from first (0) to intLength (Max Size you requested)
         For i As Integer = 0 To intLength - 1
             ' Goes to the data.(i) place (ie the next slot)
             ' Divides it by the Max size possible (above)
-            ' Takes the remainder and picks that character from the 'dupl' string.
-            strRandom += dupl.Substring(Convert.ToInt32(data(i)) Mod intMaxSize, 1)
+            ' Takes the remainder and picks that character from the 'chars' string.
+            strRandom += chars.Substring(data(i) Mod intMaxSize, 1)
         Next
 
         ' take care of building the random 6 character email address
         Dim loopCount As Integer = 0
         Do Until loopCount = 6
 
-            strEmail += dupl.Substring(Convert.ToInt32(data(loopCount)) Mod intMaxSize, 1)
+            strEmail += chars.Substring(data(loopCount) Mod intMaxSize, 1)
             loopCount = loopCount + 1
         Loop
 

@@ -7,10 +7,10 @@ Public Class rsakeys
         If rsa.GenerateKey(2048) = False Then
             Return "error: Generate key faild"
         Else
-            Dim Myhash As New HardwareKeyProvider
+            Dim hw As New HardwareKeyProvider
             Dim privatekey As String = rsa.ExportPrivateKey()
             Dim encprivatekey As String
-            encprivatekey = Myhash.enctext(privatekey)
+            encprivatekey = hw.enctext(privatekey)
             My.Settings.pkey = encprivatekey
             Dim publickey As String
             publickey = rsa.ExportPublicKey()
@@ -32,7 +32,6 @@ Public Class rsakeys
     'Encryption Function For Mobile Device, Function Built On Java, Difference Is Paddling
     Public Function mobenc(ByVal orgtext As String, ByVal publickey As String) As String
         Dim rsa As New Chilkat.Rsa
-        Dim rsa2 As New Chilkat.Rsa
         rsa.EncodingMode = "hex"
         rsa.ImportPublicKey(publickey)
         Dim usePrivateKey As Boolean
@@ -41,21 +40,18 @@ Public Class rsakeys
     End Function
     Public Function mobverify(ByVal orgtext As String, ByVal publickey As String, ByVal hashkey As String) As Boolean
         Dim rsa As New Chilkat.Rsa
-        Dim rsa2 As New Chilkat.Rsa
         rsa.EncodingMode = "hex"
         rsa.ImportPublicKey(publickey)
-        Dim success As Boolean
-        success = rsa.VerifyStringENC(orgtext, "sha256", hashkey)
-        Return success
+        Return rsa.VerifyStringENC(orgtext, "sha256", hashkey)
     End Function
     'Decryption Function to Decrypt The Text Using The Private Key on my Saved Key
     Public Function dectoken(ByVal orgtext As String) As String
         Dim rsa As New Chilkat.Rsa
         rsa.EncodingMode = "hex"
-        Dim mypass As New HardwareKeyProvider
+        Dim hw As New HardwareKeyProvider
         Dim pkey As String
 
-        pkey = mypass.dectext(My.Settings.pkey)
+        pkey = hw.dectext(My.Settings.pkey)
         rsa.ImportPrivateKey(pkey)
         Dim usePrivateKey As Boolean
         usePrivateKey = True
@@ -131,17 +127,13 @@ Public Class rsakeys
         crypt.CryptAlgorithm = "none"
         crypt.EncodingMode = "hex"
         crypt.Charset = "unicode"
-        Dim stringToEncrypt As String
-        stringToEncrypt = orgtext
-        Return crypt.EncryptStringENC(stringToEncrypt)
+        Return crypt.EncryptStringENC(orgtext)
     End Function
     Public Function decode(ByVal orgtext As String) As String
         Dim crypt As New Chilkat.Crypt2
         crypt.CryptAlgorithm = "none"
         crypt.EncodingMode = "hex"
         crypt.Charset = "unicode"
-        Dim encryptedString As String
-        encryptedString = orgtext
-        Return crypt.DecryptStringENC(encryptedString)
+        Return crypt.DecryptStringENC(orgtext)
     End Function
 End Class

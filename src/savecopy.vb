@@ -7,22 +7,21 @@ Public Class savecopy
     End Sub
 
     Function emailsave(ByVal item, application) As Boolean
-        Dim codelist As Collection
         Dim stitle As String = ""
         Dim fText As String = item.subject
         fText = fText.ToLower()
         stitle = fText.Substring(fText.LastIndexOf(":") + 1)
 
-        Dim reportsFolder As Outlook.MAPIFolder = application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderSentMail)
+        Dim sentFolder As Outlook.MAPIFolder = application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderSentMail)
         Dim subFolder As Outlook.MAPIFolder = Nothing
         Dim foundfolder As Boolean = True
-        Dim savefodler As String = My.Settings.Savefolder
+        Dim savefolder As String = My.Settings.Savefolder
         Try
-            subFolder = reportsFolder.Folders(savefodler)
+            subFolder = sentFolder.Folders(savefolder)
         Catch er As Exception
-            subFolder = reportsFolder.Folders.Add(savefodler, Outlook.OlDefaultFolders.olFolderInbox)
+            subFolder = sentFolder.Folders.Add(savefolder, Outlook.OlDefaultFolders.olFolderInbox)
         End Try
-        If CType(application.ActiveExplorer.CurrentFolder, Outlook.MAPIFolder).Name <> savefodler Then
+        If application.ActiveExplorer.CurrentFolder.Name <> savefolder Then
             Dim rMailItem As Outlook.MailItem
             Try
                 rMailItem = item.copy

@@ -5,15 +5,13 @@ Public Class xmlwrite
     End Sub
     Function WriteMessageXml(ByVal subject As String, ByVal body As String, ByVal path As String) As Boolean
         Dim xml As New Chilkat.Xml
-        Dim tmepdate As Date
-        tmepdate = System.DateTime.Now
         xml.Tag = "MessageData"
         xml.NewChild2("subject", subject)
         xml.NewChild2("body", body)
         xml.NewChild2("sname", My.Settings.name)
         xml.NewChild2("semail", My.Settings.email)
         xml.NewChild2("sID", My.Settings.uid)
-        xml.NewChild2("stime", tmepdate)
+        xml.NewChild2("stime", System.DateTime.Now)
         If (xml.SaveXml(path & "s4smessage.xml") = False) Then
             Return False
         End If
@@ -34,14 +32,12 @@ Public Class xmlwrite
 
     Function WriteMultiMessageXml(ByVal subject As String, ByVal eto As String, ByVal ecc As String, ByVal ebcc As String, ByVal body As String, ByVal path As String) As Boolean
         Dim xml As New Chilkat.Xml
-        Dim tmepdate As Date
-        tmepdate = System.DateTime.Now
         xml.Tag = "MessageData"
         xml.NewChild2("multi", "multi")
         xml.NewChild2("sname", My.Settings.name)
         xml.NewChild2("semail", My.Settings.email)
         xml.NewChild2("sID", My.Settings.uid)
-        xml.NewChild2("stime", tmepdate)
+        xml.NewChild2("stime", System.DateTime.Now)
         xml.NewChild2("eto", eto)
         xml.NewChild2("ecc", ecc)
         xml.NewChild2("ebcc", ebcc)
@@ -56,8 +52,6 @@ Public Class xmlwrite
 
     Function unixml(ByVal subject As String, ByVal item As Object, ByVal path As String, ByVal orgname As Collection, ByVal newname As Collection, ByVal filehash As Collection) As Boolean
         Dim xml As New Chilkat.Xml
-        Dim tmepdate As Date
-        tmepdate = System.DateTime.Now
         xml.Tag = "MessageData"
         xml.NewChild2("client", "outlook")
         xml.NewChild2("subject", subject)
@@ -68,7 +62,7 @@ Public Class xmlwrite
         xml.NewChild2("ecc", item.CC)
         xml.NewChild2("ebcc", item.BCC)
         xml.NewChild2("sID", My.Settings.uid)
-        xml.NewChild2("stime", tmepdate)
+        xml.NewChild2("stime", System.DateTime.Now)
 
         xml.NewChild2("attcount", orgname.Count)
         If (orgname.Count <> 0) Then
