@@ -7,7 +7,7 @@ Public Class erroreport
         Dim productName As String = String.Empty
         Dim email As String = String.Empty
         Dim phone As String = String.Empty
-        Dim osversion As String = String.Empty
+        Dim outlookversion As String = String.Empty
         Dim addinversion As String = String.Empty
         Dim ver As String = String.Empty
         Dim uid As String = String.Empty
@@ -28,7 +28,7 @@ Public Class erroreport
             bustype = info("CreationClassName")
         Next
 
-        osversion = Globals.ThisAddIn.Application.Version
+        outlookversion = Globals.ThisAddIn.Application.Version
 
         Dim json As New Chilkat.JsonObject
         Dim encJson2 As Chilkat.JsonObject
@@ -39,7 +39,7 @@ Public Class erroreport
         encJson2.AppendString("uemail", My.Settings.email)
         encJson2.AppendString("Wos", operatingSystem)
         encJson2.AppendString("Bustype", bustype)
-        encJson2.AppendString("Over", osversion)
+        encJson2.AppendString("Over", outlookversion)
         encJson2.AppendString("Dllfile", dllfile)
         encJson2.AppendString("Dllfunc", funcname)
         encJson2.AppendString("Extra", extrainfo)
@@ -51,10 +51,10 @@ Public Class erroreport
         crypterr.EncodingMode = "hex"
         crypterr.HashAlgorithm = "sha256"
         crypterr.MacAlgorithm = "hmac"
-        Dim terr As String
-        Dim hwverr As New HardwareKeyProvider
-        terr = hwverr.dectext(My.Settings.password)
-        crypterr.SetMacKeyString(terr)
+        Dim password As String
+        Dim hw As New HardwareKeyProvider
+        password = hw.dectext(My.Settings.password)
+        crypterr.SetMacKeyString(password)
         Dim mactag As String = crypterr.MacStringENC(encreq)
         json.AppendString("rechmac", mactag)
         json.EmitCompact = False

@@ -42,16 +42,16 @@ Public Class restapi
         crypt.HashAlgorithm = "sha256"
         crypt.MacAlgorithm = "hmac"
         ' Hash the inner JSON using HMAC-SHA256.
-        Dim mypass As New HardwareKeyProvider
-        Dim saltpass = mypass.dectext(My.Settings.password)
-        Dim token As String = mypass.dectext(My.Settings.Sbtoken)
+        Dim hw As New HardwareKeyProvider
+        Dim saltpass = hw.dectext(My.Settings.password)
+        Dim token As String = hw.dectext(My.Settings.Sbtoken)
         http.AuthToken = token
         crypt.SetMacKeyString(saltpass)
 
-        Dim hmac_base64 As String = crypt.MacStringENC(jsonStr)
+        Dim hmachex As String = crypt.MacStringENC(jsonStr)
 
         ' Add the "rechmac" to the outer JSON...
-        json.AppendString("rechmac", hmac_base64)
+        json.AppendString("rechmac", hmachex)
 
         json.EmitCompact = False
         Dim jsonVal As String = json.Emit()
@@ -81,13 +81,13 @@ Public Class restapi
         crypt.EncodingMode = "hex"
         crypt.HashAlgorithm = "sha256"
         crypt.MacAlgorithm = "hmac"
-        Dim mypass As New HardwareKeyProvider
-        Dim saltpass = mypass.dectext(My.Settings.password)
-        Dim token As String = mypass.dectext(My.Settings.Sbtoken)
+        Dim hw As New HardwareKeyProvider
+        Dim saltpass = hw.dectext(My.Settings.password)
+        Dim token As String = hw.dectext(My.Settings.Sbtoken)
         http.AuthToken = token
         crypt.SetMacKeyString(saltpass)
-        Dim hmac_base64 As String = crypt.MacStringENC(jsonStr)
-        json.AppendString("rechmac", hmac_base64)
+        Dim hmachex As String = crypt.MacStringENC(jsonStr)
+        json.AppendString("rechmac", hmachex)
         json.EmitCompact = False
         Dim jsonVal As String = json.Emit()
         http.SetRequestHeader("Content-type", "application/json")
@@ -123,9 +123,9 @@ Public Class restapi
     Public Function Tokenrenew() As String
         Dim http As New Chilkat.Http
         Dim json As New Chilkat.JsonObject
-        Dim mypass As New HardwareKeyProvider
-        Dim token As String = mypass.dectext(My.Settings.Sbtoken)
-        Dim refreshtoken As String = mypass.dectext(My.Settings.Sbrfresh)
+        Dim hw As New HardwareKeyProvider
+        Dim token As String = hw.dectext(My.Settings.Sbtoken)
+        Dim refreshtoken As String = hw.dectext(My.Settings.Sbrfresh)
         http.AuthToken = token
         json.AppendString("Token", token)
         json.AppendString("RefreshToken", refreshtoken)
@@ -138,8 +138,8 @@ Public Class restapi
         Dim reply As String = checkapiresponse(resp)
         json.Load(reply)
         If json.StringOf("status") = "True" Then
-            My.Settings.Sbtoken = mypass.enctext(json.StringOf("token"))
-            My.Settings.Sbrfresh = mypass.enctext(json.StringOf("refresh"))
+            My.Settings.Sbtoken = hw.enctext(json.StringOf("token"))
+            My.Settings.Sbrfresh = hw.enctext(json.StringOf("refresh"))
             My.Settings.Save()
         End If
         Return reply
@@ -148,8 +148,8 @@ Public Class restapi
 
     Public Function Errrep(ByVal ErrReport As String) As String
         Dim http As New Chilkat.Http
-        Dim mypass As New HardwareKeyProvider
-        Dim token As String = mypass.dectext(My.Settings.Sbtoken)
+        Dim hw As New HardwareKeyProvider
+        Dim token As String = hw.dectext(My.Settings.Sbtoken)
 
         http.AuthToken = token
         Dim jsonVal As String = ErrReport
@@ -179,16 +179,16 @@ Public Class restapi
         crypt.MacAlgorithm = "hmac"
         ' Hash the inner JSON using HMAC-SHA256.
 
-        Dim mypass As New HardwareKeyProvider
-        Dim saltpass = mypass.dectext(My.Settings.password)
-        Dim token As String = mypass.dectext(My.Settings.Sbtoken)
+        Dim hw As New HardwareKeyProvider
+        Dim saltpass = hw.dectext(My.Settings.password)
+        Dim token As String = hw.dectext(My.Settings.Sbtoken)
         http.AuthToken = token
         crypt.SetMacKeyString(saltpass)
 
-        Dim hmac_base64 As String = crypt.MacStringENC(jsonStr)
+        Dim hmachex As String = crypt.MacStringENC(jsonStr)
 
         ' Add the "rechmac" to the outer JSON...
-        json.AppendString("rechmac", hmac_base64)
+        json.AppendString("rechmac", hmachex)
 
         json.EmitCompact = False
         Dim jsonVal As String = json.Emit()
@@ -230,13 +230,13 @@ Public Class restapi
         crypt.HashAlgorithm = "sha256"
         crypt.MacAlgorithm = "hmac"
         ' Hash the inner JSON using HMAC-SHA256.
-        Dim mypass As New HardwareKeyProvider
-        Dim saltpass = mypass.dectext(My.Settings.password)
-        Dim token As String = mypass.dectext(My.Settings.Sbtoken)
+        Dim hw As New HardwareKeyProvider
+        Dim saltpass = hw.dectext(My.Settings.password)
+        Dim token As String = hw.dectext(My.Settings.Sbtoken)
         http.AuthToken = token
         crypt.SetMacKeyString(saltpass)
-        Dim hmac_base64 As String = crypt.MacStringENC(jsonStr)
-        json.AppendString("rechmac", hmac_base64)
+        Dim hmachex As String = crypt.MacStringENC(jsonStr)
+        json.AppendString("rechmac", hmachex)
         json.EmitCompact = False
         Dim jsonVal As String = json.Emit()
         ' API (unified Encryption )
@@ -252,9 +252,9 @@ Public Class restapi
         Dim req As New Chilkat.HttpRequest
         Dim json As New Chilkat.JsonObject
         Dim json2 As Chilkat.JsonObject = json.AppendObject("encreq")
-        Dim mymo As New HardwareKeyProvider
-        Dim name As String = mymo.getosname()
-        Dim serial As String = mymo.getserial()
+        Dim hw As New HardwareKeyProvider
+        Dim name As String = hw.getosname()
+        Dim serial As String = hw.getserial()
         json2.AppendString("recemail", uemail)
         json2.AppendString("recpass", upassword)
         json2.AppendString("recpupkey", upublic)
@@ -271,8 +271,8 @@ Public Class restapi
         ' Hash the inner JSON using HMAC-SHA256.
 
         crypt.SetMacKeyString(upassword)
-        Dim hmac_base64 As String = crypt.MacStringENC(jsonStr)
-        json.AppendString("rechmac", hmac_base64)
+        Dim hmachex As String = crypt.MacStringENC(jsonStr)
+        json.AppendString("rechmac", hmachex)
         json.EmitCompact = False
         Dim jsonVal As String = json.Emit()
         http.SetRequestHeader("Content-type", "application/json")
@@ -303,18 +303,18 @@ Public Class restapi
         crypt.HashAlgorithm = "sha256"
         crypt.MacAlgorithm = "hmac"
         ' Hash the inner JSON using HMAC-SHA256.
-        Dim myst As New rsakeys
-        myst.encode(jsonStr)
-        Dim mypass As New HardwareKeyProvider
-        Dim saltpass = mypass.dectext(My.Settings.password)
-        Dim token As String = mypass.dectext(My.Settings.Sbtoken)
+        Dim keys As New rsakeys
+        keys.encode(jsonStr)
+        Dim hw As New HardwareKeyProvider
+        Dim saltpass = hw.dectext(My.Settings.password)
+        Dim token As String = hw.dectext(My.Settings.Sbtoken)
         http.AuthToken = token
         crypt.SetMacKeyString(saltpass)
 
-        Dim hmac_base64 As String = crypt.MacStringENC(jsonStr)
+        Dim hmachex As String = crypt.MacStringENC(jsonStr)
 
         ' Add the "rechmac" to the outer JSON...
-        json.AppendString("rechmac", hmac_base64)
+        json.AppendString("rechmac", hmachex)
 
         json.EmitCompact = False
         Dim jsonVal As String = json.Emit()
@@ -331,11 +331,9 @@ Public Class restapi
         If (apiresponse Is Nothing) Then
             Return "Error: Network error , No KDM response "
 
-        ElseIf (apiresponse.StatusCode = 401) Then
+        ElseIf (apiresponse.StatusCode = System.Net.HttpStatusCode.Unauthorized) Then
             Return "Error: Invalid KDM Authorization Token, relogin to KDM server"
         Else
-            Dim statecode As Integer
-            statecode = apiresponse.StatusCode
             Return apiresponse.BodyStr
         End If
     End Function
@@ -347,8 +345,8 @@ Public Class restapi
         crypt.MacAlgorithm = "hmac"
         crypt.SetMacKeyString(passcode)
 
-        Dim hmac_base64 As String = crypt.MacStringENC(message)
-        Return hmac_base64
+        Dim hmachex As String = crypt.MacStringENC(message)
+        Return hmachex
 
     End Function
 
