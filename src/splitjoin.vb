@@ -63,7 +63,6 @@ Public Class splitjoin
         Dim numberofparts As Integer = CInt(splitter(2))
         Dim realname As String = Path.GetFileName(splitter(3))
         Dim actualmessageId As String = splitter(1)
-        Dim apper As New Microsoft.Office.Interop.Outlook.Application
         Dim zipfolder As Outlook.MAPIFolder
         zipfolder = TryCast(item.Parent, Outlook.MAPIFolder)
         Dim filter As String = "http://schemas.microsoft.com/mapi/proptag/0x0037001f"
@@ -105,10 +104,10 @@ Public Class splitjoin
         End Try
         Try
             Dim keyreader As New readkey
-            Dim ridhash As New HardwareKeyProvider
+            Dim hw As New HardwareKeyProvider
             Dim maintexttitle As String = keyreader.ReadKeyArray(masterzip, tempfolder)(1)
             EmailID = maintexttitle
-            Dim encrytedmainstring As String = ""
+            Dim reply As String = ""
             Dim decryptedmainstring As String = ""
             Dim closekeydialog As Boolean
             Dim rsakeyssmall As New rsakeys
@@ -118,9 +117,9 @@ Public Class splitjoin
             Dim myserverpassword As String = ""
             Dim pagetype As String = ""
             Dim api As New restapi
-            encrytedmainstring = api.decreqcore(maintexttitle, "")
+            reply = api.decreqcore(maintexttitle, "")
             Dim jsonobject As New Chilkat.JsonObject
-            jsonobject.Load(encrytedmainstring)
+            jsonobject.Load(reply)
             jsonobject.EmitCompact = False
 
             If jsonobject.StringOf("status") = "True" Then
@@ -135,7 +134,7 @@ Public Class splitjoin
             End If
             Select Case pagetype
                 Case "ssl key"
-                    Dim rkey As String = ridhash.dectext(My.Settings.pkey)
+                    Dim rkey As String = hw.dectext(My.Settings.pkey)
                     decryptedmainstring = rsakeyssmall.rsadec(myserverpassword, rkey)
                     Decryptzip(decryptedmainstring, maintexttitle)
                     closekeydialog = True
@@ -150,7 +149,7 @@ Public Class splitjoin
                     closekeydialog = True
 
                 Case "tfa key"
-                    Dim rkey As String = ridhash.dectext(My.Settings.pkey)
+                    Dim rkey As String = hw.dectext(My.Settings.pkey)
                     receivedtfaserverkey = rsakeyssmall.rsadec(apppublickey, rkey) 'this need a id and a key
                     receivedpassword = rsakeyssmall.rsadec(myserverpassword, rkey)
 
@@ -192,7 +191,6 @@ Public Class splitjoin
                                         End Function)
             End Select
         Catch ex As Exception
-            Dim ridreport As New erroreport
             ridreport.errdisplay("AlroRia error: " & ex.Message)
             ridreport.SendErrorReport("splitjoin", "filesplit", "zip splitter main error function", ex.Message)
             Button2.Visible = True
@@ -218,7 +216,7 @@ Public Class splitjoin
         rtwin.Hide()
     End Sub
 
-    Private Sub RTdecrypt_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+    Private Sub splitjoin_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
         If Not mychannel Is Nothing Then
             mychannel.Unsubscribe()
             rtwin.Hide()
@@ -226,13 +224,10 @@ Public Class splitjoin
     End Sub
 
     Private Sub TFAbutton_Click(sender As Object, e As EventArgs) Handles TFAbutton.Click
-        Dim rkey1 As New rsakeys
-        Dim ridhash As New HardwareKeyProvider
-        Dim del As String = TextBox1.Text
+        Dim code As String = TextBox1.Text
         Dim tfalibrary As New TwoStepsAuthenticator.TimeAuthenticator()
-        Dim resp As Boolean = tfalibrary.CheckCode(receivedtfaserverkey, del)
+        Dim resp As Boolean = tfalibrary.CheckCode(receivedtfaserverkey, code)
         If resp = True Then
-            Dim decryptedmainstring As String = ""
             Decryptzip(receivedpassword, EmailID)
         Else
             ridreport.errdisplay("AlroRia error: Invalid TFA Code ")
@@ -240,14 +235,14 @@ Public Class splitjoin
     End Sub
 
 
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles SMSbutton.Click
+    Private Sub SMSbutton_Click(sender As Object, e As EventArgs) Handles SMSbutton.Click
         Dim rkey1 As New rsakeys
-        Dim ridhash As New HardwareKeyProvider
+        Dim hw As New HardwareKeyProvider
         Dim decryptedmainstring As String = ""
         Dim smspassword As String = TextBox1.Text
-        Dim passwordpassword As String = rkey1.passAESdec(receivedpassword, smspassword)
-        Dim rkey As String = ridhash.dectext(My.Settings.pkey)
-        decryptedmainstring = rkey1.rsadec(passwordpassword, rkey)
+        Dim rsapass As String = rkey1.passAESdec(receivedpassword, smspassword)
+        Dim rkey As String = hw.dectext(My.Settings.pkey)
+        decryptedmainstring = rkey1.rsadec(rsapass, rkey)
         Decryptzip(decryptedmainstring, EmailID)
     End Sub
 
@@ -256,13 +251,13 @@ Public Class splitjoin
     End Sub
     Private Sub decrypt(ByVal myrealtimecode As String)
         Dim rsakeyssmall As New rsakeys
-        Dim hash As New HardwareKeyProvider
+        Dim hw As New HardwareKeyProvider
         Dim verified As Boolean = rsakeyssmall.mobverify(rkdmkey, apppublickey, myrealtimecode)
         If verified = False Then
             ridreport.errdisplay("AlroRia error: Invalid mobile code ")
             Exit Sub
         End If
-        Dim rkey As String = hash.dectext(My.Settings.pkey)
+        Dim rkey As String = hw.dectext(My.Settings.pkey)
         Dim realpass As String = rsakeyssmall.rsadec(receivedpassword, rkey)
         Decryptzip(realpass, EmailID)
     End Sub
@@ -302,8 +297,6 @@ Public Class splitjoin
                 Directory.CreateDirectory(tempfolder)
             End If
 
-            Dim zippaszzword As String = zippassword
-
             Dim myzip As New Chilkat.Zip()
             myzip.OemCodePage = 65001
             Dim success As Boolean
@@ -313,8 +306,7 @@ Public Class splitjoin
                 Exit Sub
             End If
 
-            Dim passwordaes As String = zippaszzword
-            Dim passwordfinal As String = rando.zippass(passwordaes)
+            Dim passwordfinal As String = rando.zippass(zippassword)
             myzip.SetPassword(passwordfinal)
 
             If myzip.VerifyPassword() = False Then
@@ -323,7 +315,7 @@ Public Class splitjoin
                 Exit Sub
             End If
 
-            Dim jfake As Long = myzip.Unzip(tempfolder)
+            myzip.Unzip(tempfolder)
 
             ' Call the OpenXml method which returns an object of type Chilkat.Xml.
             Dim onlinexml As Chilkat.Xml = New Chilkat.Xml
@@ -343,19 +335,19 @@ Public Class splitjoin
                 If f.Name = "s4smessage.xml" Or f.Name = "key.xml" Then
                     'this should never happen but just as reminder and for debugging
                 Else
-                    Dim myoriginalconten = f.Name
+                    Dim filename = f.Name
                     'here is the hash validator that will compare the hash value of the xml with the hash of the real attachment
-                    If onlinexml.GetChildContent(myoriginalconten) IsNot Nothing Then
-                        If onlinexml.GetChildContent(myoriginalconten & "_hash") = myhash.chash(f.FullName) Then
-                            My.Computer.FileSystem.RenameFile(f.FullName, onlinexml.GetChildContent(myoriginalconten))
-                            Dim attachment = item.Attachments.Add(tempfolder & "\" & onlinexml.GetChildContent(myoriginalconten),
+                    If onlinexml.GetChildContent(filename) IsNot Nothing Then
+                        If onlinexml.GetChildContent(filename & "_hash") = myhash.chash(f.FullName) Then
+                            My.Computer.FileSystem.RenameFile(f.FullName, onlinexml.GetChildContent(filename))
+                            Dim attachment = item.Attachments.Add(tempfolder & "\" & onlinexml.GetChildContent(filename),
                                                              Missing.Value, Missing.Value, Missing.Value)
                         End If
                     End If
-                    If myoriginalconten.StartsWith("embd_") Then
+                    If filename.StartsWith("embd_") Then
 
                         Dim attachment = item.Attachments.Add(f.FullName, Missing.Value, Missing.Value, Missing.Value)
-                        Dim attachmentcid() = myoriginalconten.Split("_")
+                        Dim attachmentcid() = filename.Split("_")
                         Dim CID = attachmentcid(1).Replace("#", ".")
                         attachment.PropertyAccessor.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x3712001F", CID)
                     End If
@@ -367,7 +359,6 @@ Public Class splitjoin
             item.To = onlinexml.GetChildContent("eto")
             item.CC = onlinexml.GetChildContent("ecc")
             item.BCC = onlinexml.GetChildContent("ebcc")
-            Dim santos = onlinexml.GetChildContent("client")
             item.Save()
 
             Dim api As New restapi
@@ -375,7 +366,6 @@ Public Class splitjoin
             myzip.CloseZip()
             Directory.Delete(apptemp & "\RIDSMStemp\", True)
 
-            Dim apper As New Microsoft.Office.Interop.Outlook.Application
             Dim zipfolder As Outlook.MAPIFolder
             zipfolder = TryCast(item.Parent, Outlook.MAPIFolder)
 
@@ -386,8 +376,8 @@ Public Class splitjoin
             Dim messages As Outlook.Items
             messages = zipfolder.Items.Restrict(sFilter)
 
-            Dim resumeTimer As Boolean = True
-            While resumeTimer = True
+            Dim more As Boolean = True
+            While more = True
                 If messages.Count > 1 Then
                     Dim ola As Microsoft.Office.Interop.Outlook.MailItem = TryCast(messages.GetFirst, Microsoft.Office.Interop.Outlook.MailItem)
                     ola.Delete()
@@ -396,9 +386,9 @@ Public Class splitjoin
                     'lets make sure that err message is recived but no email remained on outlook dont need them.
                     Dim ola As Microsoft.Office.Interop.Outlook.MailItem = TryCast(messages.GetFirst, Microsoft.Office.Interop.Outlook.MailItem)
                     ola.Delete()
-                    resumeTimer = False
+                    more = False
                 Else
-                    resumeTimer = False
+                    more = False
                 End If
             End While
             messages = Nothing

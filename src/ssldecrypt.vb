@@ -41,21 +41,21 @@ Public Class ssldecrypt
                 ridreport.errdisplay("AlroRia error 200: Invalid AlroRia Email, couldnt find zip file")
                 Exit Sub
             End If
-            Dim cHash As New HardwareKeyProvider
+            Dim hw As New HardwareKeyProvider
             Dim cRsa As New rsakeys
-            Dim statuscode As Integer
+            Dim dotindex As Integer
             Dim statusmess As String
-            statuscode = thezipfile.LastIndexOf(".")
-            EmailID = thezipfile.Substring(0, statuscode)
-            If Not CBool(My.Settings.active) Then
+            dotindex = thezipfile.LastIndexOf(".")
+            EmailID = thezipfile.Substring(0, dotindex)
+            If Not My.Settings.active Then
                 ridreport.errdisplay("AlroRia error 200: AlroRia outlook functions are not activated")
                 Exit Sub
             End If
-            Dim sanque As restapi = New restapi
+            Dim api As restapi = New restapi
             Dim sreturnjson As String = ""
             Dim sstatus As String
             Dim senc As String
-            sreturnjson = sanque.decreqcore(EmailID, "")
+            sreturnjson = api.decreqcore(EmailID, "")
             If sreturnjson.StartsWith("Error") Then
                 ridreport.errdisplay("AlroRia error: " & sreturnjson)
                 Exit Sub
@@ -75,7 +75,7 @@ Public Class ssldecrypt
             Dim encryptionpassword As String
             Select Case statusmess
                 Case "ssl key"
-                    Dim PR As String = cHash.dectext(My.Settings.pkey)
+                    Dim PR As String = hw.dectext(My.Settings.pkey)
                     encryptionpassword = cRsa.rsadec(senc, PR)
                     Decryptzip(encryptionpassword, EmailID)
 
@@ -86,7 +86,7 @@ Public Class ssldecrypt
                     SMSbutton.Visible = True
                     TextBox2.Visible = True
                 Case "tfa key"
-                    Dim tPR As String = cHash.dectext(My.Settings.pkey)
+                    Dim tPR As String = hw.dectext(My.Settings.pkey)
                     receivedtfaserverkey = cRsa.rsadec(apppublickey, tPR)
                     receivedpassword = cRsa.rsadec(senc, tPR)
                     Button2.Visible = False
@@ -128,7 +128,7 @@ Public Class ssldecrypt
                     Dim sshrand As New randgen
                     myrtcode = sshrand.newrand
                     Dim SSHEMID As String = "YOUR_EMID"
-                    sanque.shapireq(myrtcode, SSHEMID)
+                    api.shapireq(myrtcode, SSHEMID)
                     paciwin.Show()
                     Dim client = New AblyRealtime("YOUR_ABLY_API_KEY_PACI")
                     client.Connection.On(ConnectionEvent.Connected, Function(args)
@@ -158,7 +158,7 @@ Public Class ssldecrypt
 
     Private Sub Decryptzip(ByVal zippassword As String, ByVal emailID As String)
         Try
-            If Not CBool(My.Settings.active) Then
+            If Not My.Settings.active Then
                 ridreport.errdisplay("AlroRia error 203: AlroRia outlook functions are not activated")
                 Exit Sub
             End If
@@ -182,8 +182,8 @@ Public Class ssldecrypt
             Next
             Dim startccNumber As Integer
             startccNumber = mymessagesubject.LastIndexOf(":")
-            Dim mycreationdate As String
-            mycreationdate = mymessagesubject.Substring(startccNumber + 1, mymessagesubject.Length - startccNumber - 1)
+            Dim subjecthash As String
+            subjecthash = mymessagesubject.Substring(startccNumber + 1, mymessagesubject.Length - startccNumber - 1)
             Dim cRand As New randgen
             Dim randompath As String = cRand.newrand
             maintemppath = thefolder & "\RIDSMStemp\" & randompath
@@ -193,23 +193,20 @@ Public Class ssldecrypt
             maindatapath = thefolder & "\RIDSMStemp\" & Path.GetFileName(zipatt.FileName)
             zipatt.SaveAsFile(maindatapath)
             Dim cHash As New HashHelper
-            Dim mycheck As Boolean = cHash.VerifyFileHash(maindatapath, mycreationdate)
+            Dim mycheck As Boolean = cHash.VerifyFileHash(maindatapath, subjecthash)
             If mycheck = False Then
                 MsgBox("AlroRia Warning: This email have been modified and should NOT be trusted")
                 Exit Sub
             End If
             Dim zip As New Chilkat.Zip()
-            Dim rtpassword As String
             Dim success As Boolean
-            rtpassword = zippassword
             zip.OemCodePage = 65001
             success = zip.OpenZip(maindatapath)
             If success <> True Then
                 ridreport.errdisplay("AlroRia error 204:  insufficient outlook rights , be sure that outlook work in administrator mode")
                 Exit Sub
             End If
-            Dim MyrandomString As String = cRand.zippass(rtpassword)
-            zip.SetPassword(MyrandomString)
+            zip.SetPassword(cRand.zippass(zippassword))
             If (zip.VerifyPassword() = False) Then
                 ridreport.errdisplay("AlroRia error 205: Decryption Failed")
                 zip.CloseZip()
@@ -240,8 +237,6 @@ Public Class ssldecrypt
             For Each att1 In strings
                 If (att1.Name = "s4smessage.xml" Or att1.Name = "key.xml") = False Then
                     currentfilename = att1.Name
-                    Dim mytestfile As String = "81963jwygwh3ennbv6rd.pdf"
-                    Dim mytext As String = xDoc.GetChildContent(mytestfile)
                     If xDoc.GetChildContent(currentfilename) IsNot Nothing AndAlso xDoc.GetChildContent(currentfilename & "_hash") = mycurrenthash.chash(att1.FullName) Then
                         My.Computer.FileSystem.RenameFile(att1.FullName, xDoc.GetChildContent(currentfilename))
                         Dim newatt As Outlook.Attachment
@@ -295,23 +290,20 @@ Public Class ssldecrypt
     End Sub
 
 
-    Private Sub Button1_Click(sender As System.Object, e As System.EventArgs) Handles SMSbutton.Click
+    Private Sub SMSbutton_Click(sender As System.Object, e As System.EventArgs) Handles SMSbutton.Click
         Dim cRsa As New rsakeys
 
-        Dim cHash As New HardwareKeyProvider
+        Dim hw As New HardwareKeyProvider
         Dim myencpass As String = ""
         Dim smscodeStr As String = TextBox2.Text
-        Dim myRNAPS As String = cRsa.passAESdec(receivedpassword, smscodeStr)
-        Dim srsa As String = cHash.dectext(My.Settings.pkey)
-        myencpass = cRsa.rsadec(myRNAPS, srsa)
+        Dim rsapass As String = cRsa.passAESdec(receivedpassword, smscodeStr)
+        Dim srsa As String = hw.dectext(My.Settings.pkey)
+        myencpass = cRsa.rsadec(rsapass, srsa)
         Decryptzip(myencpass, EmailID)
         Exit Sub
     End Sub
 
     Private Sub TFAbutton_Click(sender As System.Object, e As System.EventArgs) Handles TFAbutton.Click
-        Dim cRsa As New rsakeys
-
-        Dim cHash As New HardwareKeyProvider
         Dim TFAcodeStr As String = TextBox2.Text
 
         Dim tfadect As TimeAuthenticator = New TimeAuthenticator()
@@ -328,12 +320,12 @@ Public Class ssldecrypt
     Private Sub decrypt(ByVal myrealtimecode As String)
         Dim cRsa As New rsakeys
 
-        Dim cHash As New HardwareKeyProvider
+        Dim hw As New HardwareKeyProvider
         Dim realverify As Boolean
         realverify = cRsa.mobverify(rkdmkey, apppublickey, myrealtimecode)
         If realverify = True Then
 
-            Dim srsa As String = cHash.dectext(My.Settings.pkey)
+            Dim srsa As String = hw.dectext(My.Settings.pkey)
             Dim mycurrentpassword As String = cRsa.rsadec(receivedpassword, srsa)
             Decryptzip(mycurrentpassword, EmailID)
             Exit Sub
@@ -347,8 +339,8 @@ Public Class ssldecrypt
 
     Private Sub shdecrypt(ByVal myrealtimecode As String)
         Dim cRsa As New rsakeys
-        Dim cHash As New HardwareKeyProvider
-        Dim srsa As String = cHash.dectext(My.Settings.pkey)
+        Dim hw As New HardwareKeyProvider
+        Dim srsa As String = hw.dectext(My.Settings.pkey)
         Dim mycurrentpassword As String = cRsa.rsadec(receivedpassword, srsa)
         Decryptzip(mycurrentpassword, EmailID)
         Exit Sub
@@ -376,7 +368,7 @@ Public Class ssldecrypt
 
     End Sub
 
-    Private Sub RTdecrypt_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+    Private Sub ssldecrypt_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
         If mychannel IsNot Nothing Then
             mychannel.Unsubscribe()
             rtwin.Hide()
