@@ -18,7 +18,7 @@ Public Class unisend
     ''' </summary>
     Function unisendemail(item As Object, application As Object) As Boolean
         Dim status As Boolean
-        Dim pemail As String = ""
+        Dim subject As String = ""
         Dim sendtype As String = "single"
         ' Inactive settings refuse the send with True before the item is touched.
         If My.Settings.active = False Then
@@ -28,9 +28,9 @@ Public Class unisend
         End If
 
         Dim cursub As String = CStr(item.subject)
-        ' pemail is the text after the last colon of the subject, e.g. "Plan: x:abc" gives "abc".
+        ' subject is the text after the last colon of item's subject, e.g. "Plan: x:abc" gives "abc".
         ' With no colon LastIndexOf gives -1, so the whole subject is used.
-        pemail = cursub.Substring(cursub.LastIndexOf(":") + 1)
+        subject = cursub.Substring(cursub.LastIndexOf(":") + 1)
         Dim allr As Outlook.Recipients = item.Recipients
 
         ' A Count of 0 also falls to the Else branch and shows the more-than-10 message.
@@ -60,8 +60,8 @@ Public Class unisend
                         cellocal.Resolve()
                         celAdEntry = cellocal.AddressEntry
                         Dim usmail As String
-                        Dim savedata As getcontact = New getcontact
-                        usmail = savedata.getemail(cellocal.Name, CStr(cellocal.Address), celAdEntry)
+                        Dim contact As getcontact = New getcontact
+                        usmail = contact.getemail(cellocal.Name, CStr(cellocal.Address), celAdEntry)
                         If Not usmail.StartsWith("error") Then
                             email = usmail
                         Else
@@ -187,7 +187,7 @@ Public Class unisend
                         Next
                     End If
                     Dim xmlobj As xmlwrite = New xmlwrite
-                    xmlobj.unixml(pemail, item, directorypath, attachmentlist, relist, hashlist)
+                    xmlobj.unixml(subject, item, directorypath, attachmentlist, relist, hashlist)
                 Catch ex As Exception
                     ridreport.errdisplay("AlroRia Error 103:   Couldn't read email data, be sure that outlook work in administrator mode")
                     ridreport.SendErrorReport("Unisend", "Single", "directory, xml and save attachments failed in single SSL message", ex.Message)
@@ -320,8 +320,8 @@ Public Class unisend
                         cellocal.Resolve()
                         Dim celAdEntry As Outlook.AddressEntry = cellocal.AddressEntry
                         Dim usmail As String
-                        Dim savedata As getcontact = New getcontact
-                        usmail = savedata.getemail(cellocal.Name, CStr(cellocal.Address), celAdEntry)
+                        Dim contact As getcontact = New getcontact
+                        usmail = contact.getemail(cellocal.Name, CStr(cellocal.Address), celAdEntry)
                         If Not usmail.StartsWith("error") Then
                             finemail.Add(usmail)
                             rlist.Add(randst)
@@ -388,12 +388,12 @@ Public Class unisend
                 Dim cryp1 As HashHelper = New HashHelper
                 Dim directorypath1 As String
                 Dim tempdir As String = ""
-                ' m1 names one shared extraction folder that every zip recipient's archive is
+                ' sharedname names one shared extraction folder that every zip recipient's archive is
                 ' built from. It must survive the whole token loop and is removed only after it.
-                Dim m1 As String = rand.newrand
+                Dim sharedname As String = rand.newrand
                 Try
                     tempdir = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\RIDSMStemp\"
-                    directorypath1 = tempdir + m1 + "\"
+                    directorypath1 = tempdir + sharedname + "\"
                     System.IO.Directory.CreateDirectory(directorypath1)
                     item.save()
                     ' Unlike the single path, attachments stay on item here. Web recipients read
@@ -425,7 +425,7 @@ Public Class unisend
 
                     End If
                     Dim xmlobj As xmlwrite = New xmlwrite
-                    xmlobj.unixml(pemail, item, directorypath1, attachmentlist2, relist2, hashlist2)
+                    xmlobj.unixml(subject, item, directorypath1, attachmentlist2, relist2, hashlist2)
 
                 Catch ex As Exception
                     ridreport.errdisplay("AlroRia Error 111:   Couldn't read email data, be sure that outlook work in administrator mode")
@@ -580,7 +580,7 @@ Public Class unisend
     ''' </summary>
     Function senduniweb(item As Object, application As Object, emailtoaddr As String, receivedpass As String, receivedemailid As String, sendwebguid As String) As Boolean
         Dim status As Boolean
-        Dim pemail As String = ""
+        Dim subject As String = ""
         Dim email As String = ""
         Dim wpass As String = ""
         Dim htmlsig As String = ""
@@ -594,7 +594,7 @@ Public Class unisend
         Dim myFileAccess As New Chilkat.FileAccess
 
         Dim cursub As String = CStr(item.subject)
-        pemail = cursub.Substring(cursub.LastIndexOf(":") + 1)
+        subject = cursub.Substring(cursub.LastIndexOf(":") + 1)
         email = emailtoaddr
         candidate = receivedemailid
         Dim reskeys As rsakeys = New rsakeys
@@ -608,7 +608,7 @@ Public Class unisend
         ' randst is passed to cleanhtmlwithattach and is also used as the archive password below,
         ' so both uses must see the same value.
         Dim randst As String = rand.newrand
-        Dim getfiles As Outlook.Attachment = Nothing
+        Dim att As Outlook.Attachment = Nothing
         Dim getfilesembeded As Outlook.Attachments = Nothing
         Try
 
@@ -625,18 +625,18 @@ Public Class unisend
                 getfilesembeded = item.Attachments
                 ' The cleaned HTML is built while item still has its attachments, before they are
                 ' saved and removed.
-                htmlfin = newhtml.cleanhtmlwithattach(CStr(item.HTMLBody), pemail, getfilesembeded, randst, sendwebguid)
-                For Each getfiles In getfilesembeded
+                htmlfin = newhtml.cleanhtmlwithattach(CStr(item.HTMLBody), subject, getfilesembeded, randst, sendwebguid)
+                For Each att In getfilesembeded
                     ' Files are saved under their own names, so when two attachments share a
                     ' FileName only the later one is kept.
-                    getfiles.SaveAsFile(directorypath + "/attachments/" + getfiles.FileName)
+                    att.SaveAsFile(directorypath + "/attachments/" + att.FileName)
                 Next
                 For i As Integer = 1 To item.Attachments.Count
 
                     item.Attachments.Remove(1)
                 Next
             Else
-                htmlfin = newhtml.cleanhtml(CStr(item.HTMLBody), pemail, sendwebguid)
+                htmlfin = newhtml.cleanhtml(CStr(item.HTMLBody), subject, sendwebguid)
             End If
 
         Catch ex As Exception
@@ -648,7 +648,7 @@ Public Class unisend
             status = True
             Return status
         End Try
-        Dim pass As String = ""
+        Dim zippath As String = ""
         Try
             Dim zipo As Chilkat.Zip
 
@@ -658,11 +658,10 @@ Public Class unisend
                 Dim authobj As offline
                 authobj = New offline
                 zipo.OemCodePage = 65001
-                ' pass holds the archive path, not a password. The .htm page and the archive are
-                ' both written in RIDSMStemp, outside directorypath, so neither ends up in the
-                ' archive.
-                pass = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\RIDSMStemp\" & candidate & ".zip"
-                zipo.NewZip(pass)
+                ' The .htm page and the archive are both written in RIDSMStemp, outside
+                ' directorypath, so neither ends up in the archive.
+                zippath = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\RIDSMStemp\" & candidate & ".zip"
+                zipo.NewZip(zippath)
 
                 zipo.Encryption = 4
                 zipo.EncryptKeyLength = 256
@@ -692,15 +691,15 @@ Public Class unisend
             AESres = AESobj.Aes256enc(htmlfin, wpass, htmlsig)
             webpage = newhtml.BuildDecryptPage(email, candidate, AESres, candidate)
 
-            Dim filenme As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\RIDSMStemp\" & candidate & ".htm"
-            myFileAccess.WriteEntireTextFile(filenme, webpage, "utf-8", False)
+            Dim htmfile As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\RIDSMStemp\" & candidate & ".htm"
+            myFileAccess.WriteEntireTextFile(htmfile, webpage, "utf-8", False)
 
-            item.Attachments.Add(filenme)
+            item.Attachments.Add(htmfile)
             If attach = True Then
-                item.Attachments.Add(pass)
+                item.Attachments.Add(zippath)
                 ' docp is set only when an archive is attached, and the subject value is derived
                 ' from it.
-                docp = cryp.chash(pass)
+                docp = cryp.chash(zippath)
             End If
             Dim filepass As String = rand.hashpass(docp)
             ' Deleted only after both files are attached, since both live in RIDSMStemp.
@@ -728,7 +727,7 @@ Public Class unisend
     ''' </summary>
     Function sendmultiweb(item As Object, application As Object, emailtoaddr As String, receivedpass As String, receivedemailid As String, sendwebguid As String, lastweb As Boolean) As Boolean
         Dim status As Boolean
-        Dim pemail As String = ""
+        Dim subject As String = ""
         Dim email As String = ""
         Dim wpass As String = ""
         Dim htmlsig As String = ""
@@ -742,7 +741,7 @@ Public Class unisend
         Dim myFileAccess As New Chilkat.FileAccess
 
         Dim cursub As String = CStr(item.subject)
-        pemail = cursub.Substring(cursub.LastIndexOf(":") + 1)
+        subject = cursub.Substring(cursub.LastIndexOf(":") + 1)
         email = emailtoaddr
         candidate = receivedemailid
         Dim reskeys As rsakeys = New rsakeys
@@ -753,7 +752,7 @@ Public Class unisend
         htmlsig = passar(1)
         Dim htmlfin As String
         Dim randst As String = rand.newrand
-        Dim getfiles As Outlook.Attachment = Nothing
+        Dim att As Outlook.Attachment = Nothing
         Dim getfilesembeded As Outlook.Attachments = Nothing
 
         Try
@@ -766,14 +765,14 @@ Public Class unisend
                 attach = True
                 System.IO.Directory.CreateDirectory(directorypath + "/attachments/")
                 getfilesembeded = item.Attachments
-                htmlfin = newhtml.cleanhtmlwithattach(CStr(item.HTMLBody), pemail, getfilesembeded, randst, sendwebguid)
-                For Each getfiles In getfilesembeded
-                    getfiles.SaveAsFile(directorypath + "/attachments/" + getfiles.FileName)
+                htmlfin = newhtml.cleanhtmlwithattach(CStr(item.HTMLBody), subject, getfilesembeded, randst, sendwebguid)
+                For Each att In getfilesembeded
+                    att.SaveAsFile(directorypath + "/attachments/" + att.FileName)
                 Next
                 For i As Integer = 1 To item.Attachments.Count
                 Next
             Else
-                htmlfin = newhtml.cleanhtml(CStr(item.HTMLBody), pemail, sendwebguid)
+                htmlfin = newhtml.cleanhtml(CStr(item.HTMLBody), subject, sendwebguid)
             End If
         Catch ex As Exception
             ridreport.errdisplay("AlroRia error 122:   Couldn't read email data, be sure that outlook work in administrator mode")
@@ -783,7 +782,7 @@ Public Class unisend
             status = True
             Return status
         End Try
-        Dim pass As String = ""
+        Dim zippath As String = ""
         Try
             Dim zipo As Chilkat.Zip
 
@@ -793,8 +792,8 @@ Public Class unisend
                 Dim authobj As offline
                 authobj = New offline
                 zipo.OemCodePage = 65001
-                pass = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\RIDSMStemp\" & candidate & ".zip"
-                zipo.NewZip(pass)
+                zippath = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\RIDSMStemp\" & candidate & ".zip"
+                zipo.NewZip(zippath)
 
                 zipo.Encryption = 4
                 zipo.EncryptKeyLength = 256
@@ -824,17 +823,17 @@ Public Class unisend
             AESres = AESobj.Aes256enc(htmlfin, wpass, htmlsig)
             webpage = newhtml.BuildDecryptPage(email, candidate, AESres, candidate)
 
-            Dim filenme As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\RIDSMStemp\" & candidate & ".htm"
-            myFileAccess.WriteEntireTextFile(filenme, webpage, "utf-8", False)
+            Dim htmfile As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\RIDSMStemp\" & candidate & ".htm"
+            myFileAccess.WriteEntireTextFile(htmfile, webpage, "utf-8", False)
             If lastweb = False Then
                 Dim secondhtml As HtmlBodyBuilder = New HtmlBodyBuilder
                 Dim Second As Outlook.MailItem = TryCast(application.CreateItem(Outlook.OlItemType.olMailItem), Outlook.MailItem)
                 Second.To = email
                 Second.HTMLBody = secondhtml.BuildWebHtmlBody(candidate)
-                Second.Attachments.Add(filenme)
+                Second.Attachments.Add(htmfile)
                 If attach = True Then
-                    Second.Attachments.Add(pass)
-                    docp = cryp.chash(pass)
+                    Second.Attachments.Add(zippath)
+                    docp = cryp.chash(zippath)
                 End If
                 Dim secondpass As String = rand.hashpass(docp)
                 Second.Subject = "SW:" + secondpass
@@ -852,10 +851,10 @@ Public Class unisend
 
                 item.Attachments.Remove(1)
             Next
-            item.Attachments.Add(filenme)
+            item.Attachments.Add(htmfile)
             If attach = True Then
-                item.Attachments.Add(pass)
-                docp = cryp.chash(pass)
+                item.Attachments.Add(zippath)
+                docp = cryp.chash(zippath)
             End If
             item.To = email
             Dim recipients As Outlook.Recipients = item.Recipients
